@@ -10,6 +10,14 @@ Public Module AppLog
 
     Public Property Detailed As Boolean
 
+    Private ReadOnly _clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+    ''' <summary>Milliseconds of a clock that does not wrap (net48 lacks Environment.TickCount64).</summary>
+    Public ReadOnly Property TickCount64 As Long
+        Get
+            Return _clock.ElapsedMilliseconds
+        End Get
+    End Property
+
     Private ReadOnly _lock As New Object()
     ''' <summary>
     ''' The path is fixed on first access. A session that runs past midnight keeps writing to the

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Mehrsprachigkeit mit englischem Quelltext als Rückfall.
-''' <c>T("key", "English text", args)</c> liefert die Übersetzung der aktiven
+''' <c>GetText("key", "English text", args)</c> liefert die Übersetzung der aktiven
 ''' Sprache; fehlt sie oder ist die Sprache Englisch, kommt der englische Text.
 ''' <c>{0}</c>-Platzhalter werden mit den Argumenten gefüllt.
 ''' <para>
@@ -51,7 +51,7 @@ Public NotInheritable Class Lang
     ''' <param name="english">Der englische Text — Vorlage für die
     ''' Übersetzung und Rückfall zugleich.</param>
     ''' <param name="args">Platzhalter <c>{0}</c> ff. in <paramref name="english"/>.</param>
-    Public Shared Function T(ByVal key As String, ByVal english As String, ByVal ParamArray args() As Object) As String
+    Public Shared Function GetText(ByVal key As String, ByVal english As String, ByVal ParamArray args() As Object) As String
         ' "\n" im Text steht für einen Zeilenumbruch.
         If english IsNot Nothing AndAlso english.Contains("\n") Then english = english.Replace("\n", ControlChars.Lf)
         Dim translated As String = Nothing
@@ -302,7 +302,7 @@ Public NotInheritable Class Lang
             original = current
             _original.AddOrUpdate(o, original)
         End If
-        Return T(key, original)
+        Return GetText(key, original)
     End Function
 
 #End Region

@@ -76,7 +76,7 @@ Public Class EdbDatabase
 
     Private Sub ReadSchema()
         Dim path = Folder, nm = Name
-        Dim sw = Environment.TickCount64
+        Dim sw = AppLog.TickCount64
         Dim blobPath = IO.Path.Combine(path, "Blob.eod")
         AppLog.Write("DB {0}: opening {1}, Blob.eod {2} bytes", nm, path,
                      If(IO.File.Exists(blobPath), New IO.FileInfo(blobPath).Length, -1L))
@@ -137,7 +137,7 @@ Public Class EdbDatabase
                 AppLog.WriteError("DB " & nm & " class layout " & n, ex)
             End Try
         Next
-        AppLog.Write("DB {0}: {1} classes, {2} tables ({3}) in {4} ms {5}", nm, _classNames.Count, _tables.Count, String.Join(", ", _tables.Keys), Environment.TickCount64 - sw, AppLog.Mem())
+        AppLog.Write("DB {0}: {1} classes, {2} tables ({3}) in {4} ms {5}", nm, _classNames.Count, _tables.Count, String.Join(", ", _tables.Keys), AppLog.TickCount64 - sw, AppLog.Mem())
     End Sub
 
     ''' <summary> Освобождает каталог: таблицы, блоб-индексы и пул значений.

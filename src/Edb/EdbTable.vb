@@ -241,7 +241,7 @@ Namespace Edb
         ''' fields are indexed, and any other field gives an empty map.
         ''' </summary>
         Public Function BuildRefIndex(pid As Integer) As Dictionary(Of Long, List(Of Integer))
-            Dim sw = Environment.TickCount64
+            Dim sw = AppLog.TickCount64
             Dim idx As New Dictionary(Of Long, List(Of Integer))
             Dim tc = 0
             Dim fo = FieldOffset(pid, tc)
@@ -270,7 +270,7 @@ Namespace Edb
             ' The cached bytes are released after indexing. Later Read* calls load the whole file
             ' again.
             ReleaseData()
-            AppLog.Write("Table {0}: index on {1}: {2} keys in {3} ms {4}", Tag, pid, idx.Count, Environment.TickCount64 - sw, AppLog.Mem())
+            AppLog.Write("Table {0}: index on {1}: {2} keys in {3} ms {4}", Tag, pid, idx.Count, AppLog.TickCount64 - sw, AppLog.Mem())
             Return idx
         End Function
 
@@ -315,7 +315,7 @@ Namespace Edb
         ''' </summary>
         Private Function Load() As List(Of EdbRecord)
             Dim res As New List(Of EdbRecord)
-            Dim t0 = Environment.TickCount64
+            Dim t0 = AppLog.TickCount64
             Try
                 Dim data = EnsureData()
 
@@ -344,7 +344,7 @@ Namespace Edb
                 Next
                 res.TrimExcess()
                 AppLog.Write("Table {0}: {1} records, {2} slot errors, {3} property errors, {4} ms {5}",
-                             Tag, res.Count, slotErr, propErr, Environment.TickCount64 - t0, AppLog.Mem())
+                             Tag, res.Count, slotErr, propErr, AppLog.TickCount64 - t0, AppLog.Mem())
             Catch ex As Exception
                 AppLog.WriteError("loading table " & Tag, ex)
                 Throw

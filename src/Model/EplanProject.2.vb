@@ -26,7 +26,7 @@ Namespace Model
                 AppLog.Trace("Viewer build {0} ({1:yyyy-MM-dd HH:mm:ss}), started by {2}",
                              viewerDll, File.GetLastWriteTime(viewerDll), Environment.ProcessPath)
             Catch : End Try
-            Dim t0 As Long = Environment.TickCount64
+            Dim t0 As Long = AppLog.TickCount64
             Dim project As New EplanProject With {._progress = progress}
             Dim stage As String = "resolve/extract"
             Try
@@ -65,7 +65,7 @@ Namespace Model
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
                 AppLog.Write("Open done in {0} ms: {1} pages, {2} forms {3}",
-                             Environment.TickCount64 - t0, project.Pages.Count, project.Forms.Count, AppLog.Mem())
+                             AppLog.TickCount64 - t0, project.Pages.Count, project.Forms.Count, AppLog.Mem())
                 ' From here on Report does nothing.
                 project._progress = Nothing
                 Return project
@@ -260,7 +260,7 @@ Namespace Model
                 ' Only the fallback folder is deleted on close. A folder next to the archive or in
                 ' the cache is kept so that the next open can reuse it.
                 _deleteTempOnClose = notWritable ' in the user cache the closing deletes it
-                Dim sw0 As Long = Environment.TickCount64
+                Dim sw0 As Long = AppLog.TickCount64
                 Dim nFiles As Integer = 0, nBytes As Long = 0
                 Dim current As String = ""
                 ' An archive unpacked earlier is reused; the marker records the archive
@@ -281,7 +281,7 @@ Namespace Model
                         Dim why As String = CacheMismatch(entries, marker, stamp)
                         If why Is Nothing Then
                             AppLog.Write("Using earlier unpack of {0} in {1} ({2} files, {3} bytes; checked in {4} ms)",
-                                         sourcePath, _tempFolder, totalFiles, totalBytes, Environment.TickCount64 - sw0)
+                                         sourcePath, _tempFolder, totalFiles, totalBytes, AppLog.TickCount64 - sw0)
                             Report(Lang.GetText("Load.Unpacked", "Unpacking: {0} files already unpacked", totalFiles), 70)
                             Return FindEdbRoot(_tempFolder)
                         End If
@@ -325,7 +325,7 @@ Namespace Model
                     ' "no unpack marker" and unpacks again.
                     AppLog.Write("Unpack marker not written ({0}): {1}", marker, ex.Message)
                 End Try
-                AppLog.Write("Extracted {0} files, {1} bytes in {2} ms {3}", nFiles, nBytes, Environment.TickCount64 - sw0, AppLog.Mem())
+                AppLog.Write("Extracted {0} files, {1} bytes in {2} ms {3}", nFiles, nBytes, AppLog.TickCount64 - sw0, AppLog.Mem())
             End If
             Return FindEdbRoot(_tempFolder)
         End Function

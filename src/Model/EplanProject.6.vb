@@ -326,7 +326,7 @@ Partial Public Class EplanProject : Implements IDisposable
     End Function
 
     Public Function SheetFingerprints() As Dictionary(Of String, ULong)
-        Dim started As Long = Environment.TickCount64
+        Dim started As Long = AppLog.TickCount64
         Dim result As New Dictionary(Of String, ULong)(StringComparer.OrdinalIgnoreCase)
         Using hasher As IncrementalHash = IncrementalHash.CreateHash(HashAlgorithmName.MD5)
             For Each sh As Sheet In Pages.Concat(Forms)
@@ -352,7 +352,7 @@ Partial Public Class EplanProject : Implements IDisposable
                 result(sh.StableKey) = hash
             Next
         End Using
-        AppLog.Write("Fingerprints of {0} pages and forms in {1} ms {2}", result.Count, Environment.TickCount64 - started, AppLog.Mem())
+        AppLog.Write("Fingerprints of {0} pages and forms in {1} ms {2}", result.Count, AppLog.TickCount64 - started, AppLog.Mem())
         Return result
     End Function
 

@@ -273,7 +273,7 @@ Namespace Model
         Public Shared Function Load(project As EplanProject,
                                     Optional progress As Action(Of String) = Nothing) _
                                     As List(Of LayoutSpace)
-            Dim started = Environment.TickCount64
+            Dim started = AppLog.TickCount64
             Dim spaces As New List(Of LayoutSpace)
 
             ' the layout spaces and every record placed in one
@@ -451,7 +451,7 @@ Namespace Model
             AppLog.Write("3D: {0} layout spaces, {1} parts, " &
                 "{2} shapes ({3} not readable) in {4} ms {5}",
                 spaces.Count, parts.Count, meshes.Count, noGeom,
-                Environment.TickCount64 - started, AppLog.Mem())
+                AppLog.TickCount64 - started, AppLog.Mem())
 
             Return spaces
         End Function

@@ -147,7 +147,7 @@ Namespace UI
         ' kurzzeitige Hervorhebung eines Punkts (Suchtreffer)
         Public Sub Flash(pos As PointD)
             _flashPos = pos
-            _flashStart = Environment.TickCount64
+            _flashStart = AppLog.TickCount64
             _flashTimer.Start()
             Invalidate()
         End Sub
@@ -159,7 +159,7 @@ Namespace UI
 
         Private Sub OnFlashTick(sender As Object, e As EventArgs)
             ' The final tick still invalidates, so the last repaint removes the ring.
-            If Environment.TickCount64 - _flashStart > FlashMs Then StopFlash()
+            If AppLog.TickCount64 - _flashStart > FlashMs Then StopFlash()
             Invalidate()
         End Sub
 
@@ -301,7 +301,7 @@ Namespace UI
         ' Puls-Ring um eine gesuchte Stelle (blendet mit der Zeit aus)
         Private Sub PaintFlash(g As Graphics)
             If _flashPos Is Nothing Then Return
-            Dim t = (Environment.TickCount64 - _flashStart) / CDbl(FlashMs)
+            Dim t = (AppLog.TickCount64 - _flashStart) / CDbl(FlashMs)
             If t > 1.0 Then Return
             Dim x = ToPxX(_flashPos.Value.X), y = ToPxY(_flashPos.Value.Y)
             ' The radius is at least 14 px and grows with zoom. sin(t·6π) gives three pulses of

@@ -1074,7 +1074,7 @@ Partial Public Class View3D
             ' Measuring: a click fixes a point.
             If _measuring Then MeasureClick(e.Location) : Return
             ' The second click of a double click selects nothing new.
-            Dim now = Environment.TickCount64
+            Dim now = AppLog.TickCount64
             ' The same place means within half the system double-click rectangle of the previous
             ' click.
             Dim samePlace = Math.Abs(e.X - _clickPoint.X) <= SystemInformation.DoubleClickSize.Width \ 2 AndAlso
