@@ -35,7 +35,7 @@ Partial Class FormsPanel
         Me._filter.ForeColor = System.Drawing.Color.Black
         Me._filter.Location = New System.Drawing.Point(0, 0)
         Me._filter.Name = "_filter"
-        Me._filter.PlaceholderText = "Filter (name or description)"
+        CueBanner.Set(Me._filter, "Filter (name or description)")
         Me._filter.Size = New System.Drawing.Size(265, 27)
         Me._filter.TabIndex = 0
         '

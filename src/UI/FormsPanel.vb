@@ -35,8 +35,8 @@ Public Partial Class FormsPanel
     Private Sub ApplyFilter()
         Dim q = _filter.Text.Trim()
         Dim shown = If(q.Length = 0, _all,
-            _all.Where(Function(s) s.Name.Contains(q, StringComparison.OrdinalIgnoreCase) OrElse
-                                   (s.Description IsNot Nothing AndAlso s.Description.Contains(q, StringComparison.OrdinalIgnoreCase))).
+            _all.Where(Function(s) s.Name.IndexOf(q, StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                                   (s.Description IsNot Nothing AndAlso s.Description.IndexOf(q, StringComparison.OrdinalIgnoreCase) >= 0)).
             ToList())
         ' While set, AfterSelect does not raise SheetChosen, so rebuilding the tree never reports
         ' a pick.

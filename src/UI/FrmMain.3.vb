@@ -244,7 +244,7 @@ Partial Public Class FrmMain
     End Sub
 
     ' runs a collection a while after a project was closed
-    Private WithEvents _trimTimer As Timer
+    Private WithEvents _trimTimer As New Timer With {.Interval = 65000}
 
     Private Sub ScheduleTrim()
         ' Stop and Start restart the interval, so several closes in a row lead to one collection

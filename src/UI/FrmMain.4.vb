@@ -486,7 +486,7 @@ Partial Public Class FrmMain
             Dim letter As String = If(String.IsNullOrEmpty(d.Letter), "?", d.Letter)
             Dim group As ListViewGroup = Nothing
             If Not groups.TryGetValue(letter, group) Then
-                group = New ListViewGroup(letter, "Identifying letter " & letter) With {.TitleImageKey = "odc"}
+                group = New ListViewGroup(letter, "Identifying letter " & letter)
                 groups(letter) = group
                 _lvDevices.Groups.Add(group)
             End If

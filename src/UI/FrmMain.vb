@@ -10,7 +10,7 @@ Partial Public Class FrmMain
     Inherits Form
 
     Private ReadOnly _config As AppConfig = AppConfig.Load()
-    Private ReadOnly _dbRecords As New List(Of EdbRecord)
+    Private _dbRecords As New List(Of EdbRecord)
     '' Shown in the status bar.
     Private ReadOnly _lblLayoutInfo As New ToolStripStatusLabel With {
         .Name = "_lblLayoutInfo", .Visible = False,
@@ -28,7 +28,6 @@ Partial Public Class FrmMain
     ''' This timer ticks every second into OnSwapTimer.
     ''' </summary>
     Private ReadOnly _swapTimer As New Timer With {.Interval = 1000}
-    Private ReadOnly _trimTimer As New Timer With {.Interval = 65000}
 
     Private ReadOnly _back As New List(Of Sheet)
     Private ReadOnly _forward As New List(Of Sheet)
@@ -48,7 +47,6 @@ Partial Public Class FrmMain
         ' Rows are at least the icon height plus 2. For example, 16 px icons give at least 18 px.
         _tvPages.ItemHeight = Math.Max(_tvPages.ItemHeight, _icons.ImageSize.Height + 2)
         _lvDevices.SmallImageList = _icons
-        _lvDevices.GroupImageList = _icons
         _lvDevices.ShowGroups = True
         _layoutPanel = New LayoutPanel With {.Dock = DockStyle.Fill, .Name = "_layoutPanel"}
         _lblLayout.Visible = False
@@ -269,10 +267,10 @@ Partial Public Class FrmMain
         If _project IsNot Nothing Then
             ' The tree state is taken before the rebuild so expansion and selection come back,
             ' matched through PageNodeKey.
-            Dim treeState = TreeState.Take(_tvPages, AddressOf PageNodeKey)
+            Dim savedTree = TreeState.Take(_tvPages, AddressOf PageNodeKey)
             RefreshFilterLists()
             BuildPageTree()
-            treeState.Restore(_tvPages, False)
+            savedTree.Restore(_tvPages, False)
             If _canvas.Sheet IsNot Nothing Then ShowSheetInfo(_canvas.Sheet)
         End If
         ' Existing spaces are renamed and shown again. Only when there are no spaces and no
@@ -456,7 +454,7 @@ Partial Public Class FrmMain
         SetSplitter(_canvasSplit, _canvasSplit.Width - symbolWidth - _canvasSplit.SplitterWidth)
         SetSplitter(_symbolPanel.Splitter, If(_config.SymbolListHeight > 0, _config.SymbolListHeight, 160))
 
-        Dim args = Environment.GetCommandLineArgs()
+        Dim args = Program.CommandLine
         ' Only the first argument is used, and it may be a file or a folder.
         If args.Length > 1 AndAlso (File.Exists(args(1)) OrElse Directory.Exists(args(1))) Then
             OpenProject(args(1))

@@ -86,7 +86,7 @@ Public Partial Class FrmStart
     With _search
       .Dock = DockStyle.Fill
       .Margin = New Padding(0, 0, 0, 6)
-      .PlaceholderText = Lang.GetText("Start.Search", "Search recent projects")
+      CueBanner.Set(_search, Lang.GetText("Start.Search", "Search recent projects"))
     End With
     AddHandler _search.TextChanged, Sub() FillList()
     AddHandler _search.KeyDown, AddressOf OnSearchKeyDown
@@ -366,7 +366,9 @@ Public Partial Class FrmStart
 
   Private ReadOnly Property DpiScale As Single
     Get
-      Return DeviceDpi / 96.0F
+      Using g = CreateGraphics()
+        Return g.DpiX / 96.0F
+      End Using
     End Get
   End Property
 
@@ -637,9 +639,9 @@ Public Partial Class FrmStart
 
   Private Sub OnSearchKeyDown(sender As Object, e As KeyEventArgs)
     If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter Then
-      ' The overload with a default returns -1, not 0, when there is no project row.
-      Dim first = Enumerable.Range(0, _list.Items.Count).FirstOrDefault(
-        Function(i) TryCast(_list.Items(i), Row)?.Project IsNot Nothing, -1)
+      ' DefaultIfEmpty gives -1, not 0, when there is no project row.
+      Dim first = Enumerable.Range(0, _list.Items.Count).Where(
+        Function(i) TryCast(_list.Items(i), Row)?.Project IsNot Nothing).DefaultIfEmpty(-1).First()
       If first >= 0 Then
         ' Enter in the search box opens the first match directly; Down moves into the list.
         If e.KeyCode = Keys.Enter Then

@@ -33,7 +33,10 @@ Public NotInheritable Class NavIcons
     Public Shared Function Create(owner As Control) As ImageList
         ' The scale never drops below 1, so icons are never smaller than the 20×16 grid. At 120
         ' DPI the scale is 1.25, giving 25×20 pixels; at 144 DPI it is 1.5, giving 30×24.
-        Dim scale As Double = Math.Max(1.0, owner.DeviceDpi / 96.0)
+        Dim scale As Double
+        Using g = owner.CreateGraphics()
+            scale = Math.Max(1.0, g.DpiX / 96.0)
+        End Using
         Dim w As Integer = CInt(GridW * scale)
         Dim h As Integer = CInt(GridH * scale)
         ' ImageSize must equal the size every bitmap is drawn at. 32-bit depth keeps the alpha

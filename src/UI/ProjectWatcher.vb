@@ -188,7 +188,7 @@ Public NotInheritable Class ProjectWatcher : Implements IDisposable
                     Using stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read Or FileShare.Write Or FileShare.Delete, 1, FileOptions.None)
                         Dim state As New FileState With {
                             .Length = stream.Length,
-                            .WriteTicks = File.GetLastWriteTimeUtc(stream.SafeFileHandle).Ticks}
+                            .WriteTicks = File.GetLastWriteTimeUtc(filePath).Ticks}
                         Dim filled = 0
                         ' Read may return fewer bytes than asked for.
                         Do While filled < head.Length         'fill the head buffer; a table may be shorter
@@ -238,6 +238,12 @@ Public NotInheritable Class ProjectWatcher : Implements IDisposable
     End Sub
 
     Public Event Changed(lastFile As String)
+
+    ''' <summary>The fingerprint of every page and form of the project, by StableKey.</summary>
+    Public Shared Function Fingerprints(project As Model.EplanProject) As Dictionary(Of String, ULong)
+        Return project.SheetFingerprints()
+    End Function
+
     Public ReadOnly Property Folder As String                 'watched folder; Nothing while the table poll is not running
 
     Private Structure FileState
