@@ -19,12 +19,5 @@ Public Module ProgramInfo
             If(BETA, " beta", "")
     End Function
 
-    ''' <summary>The MD5 of the stream's content as hex digits.</summary>
-    Public Function GetMD5FileHash(stream As IO.Stream) As String
-        Using md5 = Security.Cryptography.MD5.Create()
-            Return BitConverter.ToString(md5.ComputeHash(stream)).Replace("-", "")
-        End Using
-    End Function
-
 End Module
 End Namespace
