@@ -182,7 +182,7 @@ Public NotInheritable Class Lang
     ''' <param name="objs">Auszunehmende Objekte.</param>
     Public Shared Sub Exclude(ByVal ParamArray objs() As Object)
         For Each o In objs
-            If o IsNot Nothing Then _excluded.AddOrUpdate(o, Nothing)
+            If o IsNot Nothing Then _excluded.Remove(o) : _excluded.Add(o, Nothing)
         Next
     End Sub
 
@@ -228,7 +228,7 @@ Public NotInheritable Class Lang
         If owner Is Nothing OrElse o Is Nothing Then Return Nothing
         Dim map As Dictionary(Of Object, String) = Nothing
         If Not _fieldNames.TryGetValue(owner, map) Then
-            map = New Dictionary(Of Object, String)(Collections.Generic.ReferenceEqualityComparer.Instance)
+            map = New Dictionary(Of Object, String)(New ReferenceComparer())
             Dim typ As Type = owner.GetType()
             ' Walks from the concrete type up to, but not into, Form or UserControl, so only
             ' fields declared in between are mapped.
@@ -256,7 +256,7 @@ Public NotInheritable Class Lang
             Loop
             ' The map is built once per owner and kept as long as the owner lives. Fields assigned
             ' later are not found.
-            _fieldNames.AddOrUpdate(owner, map)
+            _fieldNames.Remove(owner) : _fieldNames.Add(owner, map)
         End If
         Dim res As String = Nothing
         map.TryGetValue(o, res)
@@ -300,7 +300,7 @@ Public NotInheritable Class Lang
         ' keys let disposed objects go.
         If Not _original.TryGetValue(o, original) Then
             original = current
-            _original.AddOrUpdate(o, original)
+            _original.Remove(o) : _original.Add(o, original)
         End If
         Return GetText(key, original)
     End Function
@@ -356,5 +356,16 @@ Public NotInheritable Class Lang
     End Function
 
 #End Region
+
+    ''' <summary>Vergleicht Objekte nach Identität (net48 hat keinen ReferenceEqualityComparer).</summary>
+    Private NotInheritable Class ReferenceComparer
+        Implements IEqualityComparer(Of Object)
+        Public Shadows Function Equals(x As Object, y As Object) As Boolean Implements IEqualityComparer(Of Object).Equals
+            Return x Is y
+        End Function
+        Public Shadows Function GetHashCode(o As Object) As Integer Implements IEqualityComparer(Of Object).GetHashCode
+            Return Runtime.CompilerServices.RuntimeHelpers.GetHashCode(o)
+        End Function
+    End Class
 
 End Class

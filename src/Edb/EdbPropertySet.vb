@@ -186,7 +186,7 @@ Namespace Edb
             Return def
         End Function
 
-        Public Function GetInt(pid As Integer, def As Integer) As Integer
+        Public Function GetInt(pid As Integer, Optional def As Integer = 0) As Integer
             Dim v = GetValue(pid)
             If v Is Nothing Then Return def
             If TypeOf v Is Integer Then Return CInt(v)

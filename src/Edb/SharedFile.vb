@@ -79,13 +79,18 @@ Public Module SharedFile
         Return IO.File.Exists(p) AndAlso IsInUse(p)
     End Function
 
+    ''' <summary>The path of f below folder source (net48 lacks Path.GetRelativePath).</summary>
+    Private Function RelativePath(source As String, f As String) As String
+        Return f.Substring(source.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar).Length + 1)
+    End Function
+
     ''' <summary>
     ''' Copies every file that include accepts by its relative path. Errors per file are collected
     ''' as "path: message" and the copy goes on. An error while listing the source throws.
     ''' </summary>
     Public Function CopyTree(source As String, target As String, Optional include As Func(Of String, Boolean) = Nothing, Optional progress As Action(Of Long, Long) = Nothing) As List(Of String)
         Dim failed As New List(Of String)
-        Dim files = Directory.GetFiles(source, "*", SearchOption.AllDirectories).Where(Function(f) include Is Nothing OrElse include(IO.Path.GetRelativePath(source, f))).ToArray()
+        Dim files = Directory.GetFiles(source, "*", SearchOption.AllDirectories).Where(Function(f) include Is Nothing OrElse include(RelativePath(source, f))).ToArray()
         Dim total As Long = 0
         For Each f In files
             ' Files whose size cannot be read are left out of the total, so done can pass total.
@@ -94,7 +99,7 @@ Public Module SharedFile
         Dim done As Long = 0
         Dim buf(1024 * 1024) As Byte
         For Each f In files
-            Dim rel = IO.Path.GetRelativePath(source, f)
+            Dim rel = RelativePath(source, f)
             Dim dest = IO.Path.Combine(target, rel)
             Try
                 Directory.CreateDirectory(IO.Path.GetDirectoryName(dest))
@@ -132,7 +137,7 @@ Public Module SharedFile
             Using src = OpenReadRaw(source), dst As New FileStream(ghost, FileMode.Create, FileAccess.Write, FileShare.None, 65536)
                 src.CopyTo(dst, 1024 * 1024)
             End Using
-            File.Move(ghost, dest, True)
+            File.Delete(dest) : File.Move(ghost, dest)
             Return True
         Catch ex As Exception
             AppLog.Write("Copy of {0} failed, read in place: {1}", source, ex.Message)

@@ -33,6 +33,14 @@ Public Structure EdbRef
     End Get
   End Property
 
+  ''' <summary>Two references are equal when type and ID agree (the key).</summary>
+  Public Shared Operator =(a As EdbRef, b As EdbRef) As Boolean
+    Return a.Key = b.Key
+  End Operator
+  Public Shared Operator <>(a As EdbRef, b As EdbRef) As Boolean
+    Return a.Key <> b.Key
+  End Operator
+
   Public Overrides Function ToString() As String
     If IsNull Then Return "(null)"
     ' The sub ID is shown only when it is non-zero.

@@ -91,7 +91,7 @@ Partial Public Class EplanProject
     Public Shared Function OneLine(s As String) As String
         If String.IsNullOrEmpty(s) Then Return s
         ' CR and CRLF become LF before the split, and blank or whitespace-only lines are dropped.
-        Return String.Join(" ", s.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(ControlChars.Lf, StringSplitOptions.None).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))
+        Return String.Join(" ", s.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(New Char() {ControlChars.Lf}, StringSplitOptions.None).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))
     End Function
 
     ''' <summary>Same sub-device: the user properties 20015–20019 of both records are equal

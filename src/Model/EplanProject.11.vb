@@ -10,7 +10,7 @@ Partial Public Class EplanProject
 #Enable Warning IDE1006 ' Naming Styles
 #Disable Warning IDE1006 ' Naming Styles - Private Field names must be _name
 #Enable Warning IDE1006 ' Naming Styles
-    Private _DateTimeSettings As Dictionary(Of String, String)
+    Private ReadOnly _DateTimeSettings As New Dictionary(Of String, String)
 
     Private Sub LoadPlanning()
         If _compChildren IsNot Nothing Then Return
@@ -34,7 +34,7 @@ Partial Public Class EplanProject
         Next
 
         Dim plcIo As New Dictionary(Of Integer, List(Of EdbRecord))()
-        For Each io In Main.Records("PlcIoEntries")
+        For Each io As EdbRecord In Main.Records("PlcIoEntries")
             Dim comp = io.GetRef(62028)
             If comp Is Nothing OrElse comp.Value.IsNull Then Continue For
             Dim list As List(Of EdbRecord) = Nothing
@@ -124,7 +124,7 @@ Partial Public Class EplanProject
                 For Each d In PlanningSubtree(comp)
                     Dim ios As List(Of EdbRecord) = Nothing
                     If Not _plcIoByComp.TryGetValue(d.Id, ios) Then Continue For
-                    For Each io In ios
+                    For Each io As EdbRecord In ios
                         Dim [bool] = String.Equals(io.GetString(62023), "BOOL", StringComparison.OrdinalIgnoreCase)
                         Select Case io.GetUser(23403, 0)
                             ' BOOL entries count as NO and any other data type as NC. Values other
@@ -491,7 +491,7 @@ Partial Public Class EplanProject
     End Function
 
     Public Function PageFormName(sheet As Sheet) As String
-        If sheet Is Nothing OrElse sheet.Kind <> BlockType.Page Then Return Nothing
+        If sheet Is Nothing OrElse sheet.Kind <> SheetKind.Page Then Return Nothing
         ' Lookup order: user value 11015, then the record's 61413, then the first subobject
         ' carrying 61413.
         Dim s = sheet.Record.GetUser(11015, 0)

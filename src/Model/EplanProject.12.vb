@@ -156,7 +156,7 @@ Namespace Model
                 ' Distinct releases a database listed both as a sub-database and as a symbol
                 ' library only once. An exception ends the loop and is logged, and the clearing
                 ' below still runs.
-                For Each db As EdbDatabase In AllDatabases.Concat(Of EdbDatabase)(SymbolLibraries).Where(Function(d) d IsNot Nothing).Distinct().ToList()
+                For Each db As EdbDatabase In AllDatabases.Concat(SymbolLibraries).Where(Function(d) d IsNot Nothing).Distinct().ToList()
                     db.Release()
                 Next
             Catch ex As Exception

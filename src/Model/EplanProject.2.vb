@@ -24,7 +24,7 @@ Namespace Model
                 Dim viewerDll As String = GetType(EplanProject).Assembly.Location
                 ' Failure to write this line is ignored; it must not stop opening.
                 AppLog.Trace("Viewer build {0} ({1:yyyy-MM-dd HH:mm:ss}), started by {2}",
-                             viewerDll, File.GetLastWriteTime(viewerDll), Environment.ProcessPath)
+                             viewerDll, File.GetLastWriteTime(viewerDll), Application.ExecutablePath)
             Catch : End Try
             Dim t0 As Long = AppLog.TickCount64
             Dim project As New EplanProject With {._progress = progress}
@@ -41,7 +41,7 @@ Namespace Model
                 project.Main = New EdbDatabase(project.EdbFolder, "Project", True, project._overlay)
                 stage = "sub databases"
                 project.Report(Lang.GetText("Load.Libraries", "Reading symbol libraries and settings..."), 75)
-                For Each dir In Directory.GetDirectories(project.EdbFolder)
+                For Each dir As String In Directory.GetDirectories(project.EdbFolder)
                     ' Only subfolders with a Blob.eod are opened as sub databases.
                     If File.Exists(IO.Path.Combine(dir, "Blob.eod")) Then
                         Try
@@ -115,7 +115,7 @@ Namespace Model
                 End If
 
                 Dim unheld As Integer = 0
-                For Each lock In lockFiles
+                For Each lock As String In lockFiles
                     ' The first lock held by another program decides. Lock files that merely exist
                     ' are counted as unheld.
                     If SharedFile.IsActiveLock(lock) Then
@@ -168,7 +168,7 @@ Namespace Model
             Try
                 ' Unpack folders older than 30 days that are not held get swept away.
                 If Directory.Exists(cacheRoot) Then
-                    For Each dir In Directory.GetDirectories(cacheRoot)
+                    For Each dir As String In Directory.GetDirectories(cacheRoot)
                         Try
                             ' Each folder is tried on its own; one failure does not stop the sweep
                             ' of the others.
@@ -290,24 +290,24 @@ Namespace Model
                         AppLog.Write("Extracting archive {0} ({1} bytes) to {2}{3}; no usable earlier unpack: {4}",
                                      sourcePath, fi.Length, _tempFolder, If(targetExisted, " (existing folder)", ""), why)
                         Report(Lang.GetText("Load.Unpacking", "Unpacking ({0} files)...", totalFiles), 0)
-                        Using reader = archive.ExtractAllEntries()
-                            ' Full paths keep the archive's subfolders, which FindEdbRoot
-                            ' searches. Overwrite replaces files that ClearFolder could not
-                            ' delete.
-                            Dim opt As New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True}
-                            While reader.MoveToNextEntry()
-                                If reader.Entry.IsDirectory Then Continue While
-                                current = reader.Entry.Key
-                                reader.WriteEntryToDirectory(_tempFolder, opt)
-                                nFiles += 1
-                                nBytes += reader.Entry.Size
-                                ' Progress by bytes when sizes are known, else by file count.
-                                ' Unpacking uses 0..70 percent, e.g. 60 of 120 MB gives 35.
-                                ' Database reading continues at 70.
-                                Dim frac As Double = If(totalBytes > 0, CDbl(nBytes) / totalBytes, CDbl(nFiles) / Math.Max(1, totalFiles))
-                                Report(Lang.GetText("Load.UnpackingFile", "Unpacking: file {0} of {1}", nFiles, totalFiles), CInt(Math.Min(1.0, frac) * 70))
-                            End While
-                        End Using
+                        ' Entry by entry: ExtractAllEntries only serves solid and 7z archives,
+                        ' not zip.
+                        ' Full paths keep the archive's subfolders, which FindEdbRoot
+                        ' searches. Overwrite replaces files that ClearFolder could not
+                        ' delete.
+                        Dim opt As New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True}
+                        For Each entry In archive.Entries
+                            If entry.IsDirectory Then Continue For
+                            current = entry.Key
+                            entry.WriteToDirectory(_tempFolder, opt)
+                            nFiles += 1
+                            nBytes += entry.Size
+                            ' Progress by bytes when sizes are known, else by file count.
+                            ' Unpacking uses 0..70 percent, e.g. 60 of 120 MB gives 35.
+                            ' Database reading continues at 70.
+                            Dim frac As Double = If(totalBytes > 0, CDbl(nBytes) / totalBytes, CDbl(nFiles) / Math.Max(1, totalFiles))
+                            Report(Lang.GetText("Load.UnpackingFile", "Unpacking: file {0} of {1}", nFiles, totalFiles), CInt(Math.Min(1.0, frac) * 70))
+                        Next
                     End Using
                 Catch ex As Exception
                     AppLog.WriteError("extracting entry '" & current & "' (after " & nFiles & " files)", ex)
@@ -370,7 +370,7 @@ Namespace Model
 
         ''' <summary> The contents of the cache folder go away, for the unpacking that must start from zero. </summary>
         Private Shared Sub ClearFolder(folder As String)
-            For Each dir In Directory.GetDirectories(folder)
+            For Each dir As String In Directory.GetDirectories(folder)
                 ' A folder or file that cannot be deleted is logged and skipped. Clearing goes on
                 ' with the rest.
                 Try : Directory.Delete(dir, True) : Catch ex As Exception : AppLog.Write("Old unpack: cannot delete {0}: {1}", dir, ex.Message) : End Try

@@ -61,7 +61,7 @@ Partial Public Class EplanProject
                 ' A missing "]" consumes the rest of the format.
                 If e < 0 Then e = fmt.Length
                 Dim cid As Integer
-                If Integer.TryParse(fmt.AsSpan(pos + 1, e - pos - 1), cid) Then
+                If Integer.TryParse(fmt.Substring(pos + 1, e - pos - 1), cid) Then
                     ' 20015/20019 的前綴 "." 跟著設定值走:值為空就不輸出前綴。
                     If (cid <> 20015 AndAlso cid <> 20019) OrElse Not String.IsNullOrEmpty(f.GetUser(cid, 0)) _
                         Then s.Append(IdentifierPrefix(cid))

@@ -418,6 +418,82 @@ Partial Public Class EplanProject
         End Select
     End Function
 
+    ''' <summary>True for every part of the device except f itself.</summary>
+    Private Shared Function IsNotRecord(x As EdbRecord, f As EdbRecord) As Boolean
+        Return x IsNot f
+    End Function
+
+    ''' <summary>
+    ''' Adds the article uses of one part to uses, one entry per part number. The main function's
+    ''' quantities add up; another part only adds part numbers not seen yet.
+    ''' </summary>
+    Private Shared Sub MergeUses(source As List(Of ArticleUse), isMain As Boolean, indexByPartNumber As Dictionary(Of String, Integer), uses As List(Of ArticleUse))
+        For Each use As ArticleUse In source
+            If String.IsNullOrEmpty(use.PartNumber) Then Continue For
+            Dim index As Integer
+            If indexByPartNumber.TryGetValue(use.PartNumber, index) Then
+                If isMain Then
+                    Dim known As ArticleUse = uses(index)
+                    known.Quantity += use.Quantity
+                    uses(index) = known
+                End If
+            Else
+                indexByPartNumber(use.PartNumber) = uses.Count
+                uses.Add(use)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Same name (60185) and kind (61381) as f, and a normal representation.</summary>
+    Private Shared Function MatchesBasicCriteria(x As EdbRecord, name As String, kind As Integer, pointGroupName As String, label As String) As Boolean
+        Return IsMatchingPartType(x, name, kind) AndAlso Not NonNormalRepresentations.Contains(x.GetInt(60147, 0))
+    End Function
+
+    ''' <summary>Another part standing for the same function as the normal representation.</summary>
+    Private Function MatchesDuplicate(x As EdbRecord, representative As EdbRecord, name As String, kind As Integer, pointGroupName As String, label As String, userKey As String, sameUserKey As Boolean) As Boolean
+        If x Is representative OrElse Not IsMatchingPartType(x, name, kind) Then Return False
+        If Not String.Equals(If(PointGroup(x), ""), pointGroupName, StringComparison.OrdinalIgnoreCase) Then Return False
+        If Not String.Equals(If(x.GetString(60186), ""), label, StringComparison.OrdinalIgnoreCase) Then Return False
+        Return Not sameUserKey OrElse HasUser(x, userKey)
+    End Function
+
+    Private Shared Function HasUser(x As EdbRecord, userKey As String) As Boolean
+        Return String.Equals(x.GetUser(20400, 0), userKey, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Private Function HasPointGroup(x As EdbRecord, pointGroupName As String) As Boolean
+        Return String.Equals(PointGroup(x), pointGroupName, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>A part without a point group whose text (60186) is the label.</summary>
+    Private Function HasNoPointGroupMatchingText(x As EdbRecord, pointGroupName As String, label As String) As Boolean
+        Return String.IsNullOrEmpty(PointGroup(x)) AndAlso String.Equals(x.GetString(60186), label, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Private Shared Function IsMatchingPartType(x As EdbRecord, name As String, kind As Integer) As Boolean
+        Return String.Equals(x.GetString(60185), name, StringComparison.OrdinalIgnoreCase) AndAlso x.GetInt(61381, 0) = kind
+    End Function
+
+    Private Shared Function HasSameUserAs(x As EdbRecord, userKey As String) As Boolean
+        Return Not String.IsNullOrEmpty(userKey) AndAlso HasUser(x, userKey)
+    End Function
+
+    ''' <summary>The point group (20406) and the text (60186) agree where they are given.</summary>
+    Private Shared Function HasMatchingTag(x As EdbRecord, secondaryUserKey As String, label As String) As Boolean
+        Return (secondaryUserKey.Length = 0 OrElse String.Equals(x.GetUser(20406, 0), secondaryUserKey, StringComparison.OrdinalIgnoreCase)) AndAlso
+            (label.Length = 0 OrElse String.Equals(x.GetString(60186), label, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    ''' <summary>x is not already claimed by another sibling through the same user key (20400).</summary>
+    Private Shared Function IsUnclaimed(x As EdbRecord, siblings As List(Of EdbRecord), f As EdbRecord) As Boolean
+        Return Not siblings.Any(Function(s) s IsNot f AndAlso s IsNot x AndAlso HasSameUserAs(x, s.GetUser(20400, 0)))
+    End Function
+
+    ''' <summary>Another part of the device that is placed on a page.</summary>
+    Private Function IsPagedMember(part As EdbRecord, f As EdbRecord) As Boolean
+        Return part IsNot f AndAlso PageOf(part) IsNot Nothing
+    End Function
+
 #End Region
 
 End Class

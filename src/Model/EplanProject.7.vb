@@ -511,5 +511,45 @@ Partial Public Class EplanProject
         Return fallback
     End Function
 
+    ''' <summary>The frame a page names (11016), matched by form name.</summary>
+    Private NotInheritable Class FrameMatchContext
+        Public ExpectedName As String
+        Public Function MatchesSheetName(s As Sheet) As Boolean
+            Return String.Equals(s.Name, ExpectedName, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    ''' <summary>An article record whose part number (22001 or 62041) is PartNumber.</summary>
+    Private NotInheritable Class ArticleMatchContext
+        Public PartNumber As String
+        Public Function MatchesRecordValue(r As EdbRecord) As Boolean
+            Return String.Equals(r.GetUser(22001, 0), PartNumber, StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(r.GetString(62041), PartNumber, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    ''' <summary>An article record whose part number (22001 or 62041) is ExpectedLabel.</summary>
+    Private NotInheritable Class ArticlePartContext
+        Public ExpectedLabel As String
+        Public Function MatchesRecordLabel(r As EdbRecord) As Boolean
+            Return String.Equals(r.GetUser(22001, 0), ExpectedLabel, StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(r.GetString(62041), ExpectedLabel, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Resolves one "[n&lt;key…]" token of a QR code's text: property key (may be negative) on the
+    ''' page whose record is sheetRef.
+    ''' </summary>
+    Public Function Properties(key As String, sheetRef As EdbRef?) As String
+        Dim sheet As Sheet = Pages.Concat(Forms).FirstOrDefault(Function(s) sheetRef.HasValue AndAlso s.Record IsNot Nothing AndAlso s.Record.Ref = sheetRef.Value)
+        Return ResolveProperty(CInt(key), 0, sheet)
+    End Function
+
+    ''' <summary>The function definition (61381) of a part, comparable with FunctionTemplate.Definition.</summary>
+    Public Function FunctionDefinitionNumber(r As EdbPropertySet) As Integer
+        Return r.GetInt(61381, -1)
+    End Function
+
 End Class
 End Namespace

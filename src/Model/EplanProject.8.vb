@@ -335,8 +335,8 @@ Namespace Model
                     If Not .Has(61262) Then Continue For
 
                     Dim acht As New FunctionTemplate With {
-                            .Definition = d, .LibIndex = .GetInt(61261, 0),
-                            .Symbol = .GetInt(61262, 0), .VariantNo = 0}
+                            .Definition = d, .LibIndex = x.GetInt(61261, 0),
+                            .Symbol = x.GetInt(61262, 0), .VariantNo = 0}
                     For Each desig In names
                         acht.Designations.Add(desig)
                         If acht.Designations.Count >= 32 Then Exit For

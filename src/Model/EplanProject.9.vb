@@ -153,19 +153,17 @@ Namespace Model
             If pid >= 1040 AndAlso pid <= 1540 AndAlso pid Mod 100 = 40 Then
                 Dim sec = (pid \ 100) * 100
                 Dim name = StructureOf(f).Where(
-                    Function(p) p.Section = sec AndAlso p.Part = BraceAbbreviation(p.Code)).Select(Function(l) l.Name).FirstOrDefault()
+                    Function(p) p.Section = sec).Select(Function(l) l.Name).FirstOrDefault()
                 If String.IsNullOrEmpty(name) Then
                     name = f.GetUser(sec, 0)
                 End If
                 Return If(String.IsNullOrEmpty(name), Nothing, IdentifierPrefix(sec) & name)
             End If
-            ' Matches 1020 … 1520. SessionType is compared as text with the section number
-            ' followed by the CodeNumber text.
+            ' Matches 1020 … 1520: the level's name without its prefix.
             If pid >= 1020 AndAlso pid <= 1520 AndAlso pid Mod 100 = 20 Then
                 Dim sec = (pid \ 100) * 100
                 Dim name = StructureOf(f) _
-                    .Where(Function(p) p.Section = sec AndAlso p.Part = BraceAbbreviation(p.Code) _
-                        AndAlso $"{sec}{CodeNumber(p.Code)}" = Illustration(p.Illustration).SessionType).Select(Function(l) l.Name).FirstOrDefault()
+                    .Where(Function(p) p.Section = sec).Select(Function(l) l.Name).FirstOrDefault()
                 Return If(String.IsNullOrEmpty(name), Nothing, name)
             End If
 

@@ -7,6 +7,13 @@ Public Class StructurePart
     Public Property SortValue As Double
     Public Property Record As Edb.EdbRecord
 
+    ''' <summary>The section of the level: its kind, rounded down to hundreds (1000 … 1500).</summary>
+    Public ReadOnly Property Section As Integer
+        Get
+            Return Kind
+        End Get
+    End Property
+
     ''' <summary>
     ''' Kinds not listed here get an empty prefix, so FullName falls back to the bare Name.
     ''' </summary>
