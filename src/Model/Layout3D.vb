@@ -1069,7 +1069,7 @@ Namespace Model
 
             ' the layout space of each part
             Dim spaceOf As New Dictionary(Of Part3D, LayoutSpace)
-            For Each space In spaces
+            For Each space As LayoutSpace In spaces
                 For Each c In space.Parts
                     spaceOf(c) = space
                 Next
@@ -1208,7 +1208,7 @@ Namespace Model
             Next
 
             Dim sheaths = 0
-            For Each space In wiresBySpace
+            For Each space As KeyValuePair(Of LayoutSpace, List(Of Part3D)) In wiresBySpace
                 ' the enclosure each wire lies in
                 Dim encOf As New Dictionary(Of Part3D, Part3D)
                 For Each wb In space.Value
@@ -2779,8 +2779,8 @@ Namespace Model
             ' coordinates of 100000 or more are left out of the bounds.
             Do While p + 52 <= b.Length
                 Dim v = V3(b, p + 4)
-                If Double.IsFinite(v.X) AndAlso Double.IsFinite(v.Y) AndAlso
-                    Double.IsFinite(v.Z) AndAlso
+                If Not Double.IsNaN(v.X) AndAlso Not Double.IsInfinity(v.X) AndAlso Not Double.IsNaN(v.Y) AndAlso Not Double.IsInfinity(v.Y) AndAlso
+                    Not Double.IsNaN(v.Z) AndAlso Not Double.IsInfinity(v.Z) AndAlso
                     Math.Abs(v.X) < 100000 AndAlso
                     Math.Abs(v.Y) < 100000 AndAlso
                     Math.Abs(v.Z) < 100000 Then
