@@ -8,7 +8,6 @@ Namespace Render
   Partial Public Class PageRenderer
 
 #Region "Options and construction"
-    Public Const PID_SYM_POS As Integer = 60762
 
 #End Region
 

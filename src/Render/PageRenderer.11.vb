@@ -7,8 +7,6 @@ Namespace Render
 
     Partial Public Class PageRenderer
 
-        ''' <summary>EPLAN <c>T_LINE</c> sub-object kind.</summary>
-        Public Const T_LINE As Integer = 31
 
         ''' <summary>Builds (once) the line ends of all connections, keyed
         ''' by connection point.</summary>

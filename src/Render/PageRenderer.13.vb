@@ -7,7 +7,6 @@ Namespace Render
 Partial Public Class PageRenderer
 
     '  Smart connections 
-    Public Const T_LINE As Integer = 31
 
     ' The project's 'Potential' components keyed by their NAME, holding the EPLAN
     ' palette colour index (#31005) they define (a Cable / PE / Neutral / internal link

@@ -10,7 +10,6 @@ Partial Public Class PageRenderer
 
 #Region "Object kinds"
 
-    Public Const PID_SYM_POS As Integer = 60762
 
 #End Region
 

@@ -16,7 +16,7 @@ Partial Public Class PageRenderer
         ' targetRec unset rather than stale.
         target = Nothing : targetRec = Nothing
         ' Cross references are produced only on schematic pages.
-        If _sheet Is Nothing OrElse _sheet.Kind <> PageKind.Schematic Then Return Nothing
+        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Page Then Return Nothing
 
         context.Candidates = _project.OtherParts(f)
         ' The user filter applies only to code 100. A missing user value compares as an empty

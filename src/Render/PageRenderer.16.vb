@@ -4,7 +4,6 @@ Imports GalriLia.Model
 Namespace Render
 Partial Public Class PageRenderer
 
-    Public Const PID_SYM_POS = 60762
 
 
     ''' <summary>I-point destination label, e.g. "=1GF7K1-A1-X1:13" (no type/plant prefix).</summary>
@@ -125,7 +124,7 @@ Partial Public Class PageRenderer
     ''' <summary>Reference labels of the 301 parts belonging to f, one per line.</summary>
     Private Function BoxReference(f As EdbRecord, ByRef target As Sheet, ByRef targetRec As EdbRecord) As String
         Dim fa = f.GetUser(20406, 0)
-        If Not String.IsNullOrEmpty(fa) AndAlso _sheet IsNot Nothing AndAlso _sheet.Kind = SheetKind.Normal AndAlso
+        If Not String.IsNullOrEmpty(fa) AndAlso _sheet IsNot Nothing AndAlso _sheet.Kind = SheetKind.Page AndAlso
            _sheet.Record.GetInt(60047, 0) = 2 Then
             ' Every matching part is referenced, ordered by page and from top to bottom.
             Dim fixed = _project.OtherParts(f).Where(Function(x) x.GetInt(61381) = 301 AndAlso
@@ -280,7 +279,7 @@ Partial Public Class PageRenderer
     Private Function MateReference(f As EdbRecord, ByRef target As Sheet, ByRef targetRec As EdbRecord) As String
         target = Nothing : targetRec = Nothing
         If (f.GetInt(60195, 0) And 1) <> 0 Then Return Nothing
-        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Normal Then Return Nothing
+        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Page Then Return Nothing
         ' Only the first mating function of kind 101 is used, because the loop returns on it.
         For Each m In _project.MatingFunctions(f)
             If m.GetInt(61381, 0) <> 101 Then Continue For
@@ -323,7 +322,7 @@ Partial Public Class PageRenderer
     ''' Nothing.</summary>
     Private Function ReferenceTo(cand As IEnumerable(Of EdbRecord), f As EdbRecord, ByRef target As Sheet, ByRef targetRec As EdbRecord, Optional atBoxCentre As Boolean = False, Optional sameColumnToo As Boolean = False, Optional all As Boolean = False, Optional everyDrawing As Boolean = False) As String
         target = Nothing : targetRec = Nothing
-        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Normal Then Return Nothing
+        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Page Then Return Nothing
         ' Ordered by page, then by position, so the input order never determines
         ' the reference.
         Dim pairs = New List(Of (r As EdbRecord, pgIx As Integer, cx As Double))()

@@ -9,8 +9,6 @@ Namespace Render
 
     Partial Public Class PageRenderer
 
-        Public Const T_GROUP As Integer = &H1A
-        Public Const T_TABLE As Integer = &H80
 
 
         ' Marker value for "no symbol texts".
@@ -496,7 +494,7 @@ Namespace Render
             If String.IsNullOrEmpty(spec) Then Return Nothing
             Dim expanded As String = spec.Replace("$(MD_IMG)", "C:\Users\Public\EPLAN\Data\Afbeeldingen\*")
             Dim parts As New List(Of String)
-            For Each part As String In expanded.Split("\"c, StringSplitOptions.None)
+            For Each part As String In expanded.Split(New Char() {"\"c}, StringSplitOptions.None)
                 If part = ".." Then
                     If parts.Count > 0 Then parts.RemoveAt(parts.Count - 1)
                 ElseIf part <> "." Then

@@ -4,7 +4,6 @@ Imports GalriLia.Model
 Namespace Render
 
     Partial Public Class PageRenderer
-        Public Const T_LINE As Integer = 31, T_POLYLINE As Integer = 34, T_SYMBOLREF As Integer = 42, T_RECT As Integer = 89
 
         ' Reset the per-sheet model-bounds cache.
         Public Sub ClearCache()

@@ -9,18 +9,15 @@ Namespace Render
 
     Partial Public Class PageRenderer
 
-        Public Const T_TEXT As Integer = 30
-        Public Const T_LINE As Integer = 31
-        Public Const PID_SYM_POS As Integer = 60762
 
         ''' <summary>Collected render faults: reference, type, exception and first stack frame.</summary>
-        Private _Failures As List(Of String)
+        Private ReadOnly _Failures As New List(Of String)
 
         ''' <summary>Compact text for one resolved graph link/node.</summary>
         Private Function CpText(p As ConnPoint) As String
             Dim t = ""
             If p.IsFunction Then
-                Dim f = _project.FunctionsOf(_sheet).FirstOrDefault(Function(rec) rec.GetUser(19128, p.OID) = p.Owner)
+                Dim f = _project.FunctionsOf(_sheet).FirstOrDefault(Function(rec) OwnerKeyOf(rec) = p.Owner)
                 If f IsNot Nothing Then t = " " & EplanProject.DeviceTag(f, _sheet) & " " & f.Table?.Name & " def " & f.GetInt(61381, 0)
             Else
                 t = " node"

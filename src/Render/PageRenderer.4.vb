@@ -8,7 +8,6 @@ Partial Public Class PageRenderer
     ' Scale of the page being drawn and of the block currently being
     ' expanded.
 
-    Public Const PID_SYM_POS As Integer = 60762
 
     ' The point of a block extent {minX, minY, maxX, maxY} that a label
     ' offset refers to: 1..4 the corners, 5..8 the middles of the edges,

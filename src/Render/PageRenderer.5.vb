@@ -4,24 +4,6 @@ Imports GalriLia.Model
 Namespace Render
 Partial Public Class PageRenderer
 
-    '  Graphic primitive type IDs (also the kind of graphic sub-objects)
-    Public Const T_TEXT = 30,
-                 T_LINE = 31,
-                 T_CIRCLE = 32,      '  ellipse / arc
-                 T_POLYLINE = 34,
-                 T_CONNPOINT = 48,
-                 T_PROPTEXT = 53,
-                 T_RECT = 89,
-                 T_SIZEBOX = 142,    '  box-size marker of a symbol
-                 T_TABLE = 128,
-                 T_TEXTBOX = 83
-
-    '  Symbol properties of symbol/function objects (record and sub-object):
-    '  position, library, symbol ID, variant
-    Public Const PID_SYM_POS = 60762,
-                 PID_SYM_LIB = 61261,
-                 PID_SYM_SYMBOL = 61262,
-                 PID_SYM_VARIANT = 61263
 
     '  Connection point direction (bit mask)
 

@@ -4,7 +4,6 @@ Imports GalriLia.Model
 Namespace Render
 
 Partial Public Class PageRenderer
-    Public Const PID_SYM_POS As Integer = 60762
 
     ''' <summary>
     ''' Draws the contact mirror beside a device. An explicit ownMark is used as given; otherwise

@@ -4,17 +4,13 @@ Imports GalriLia.Model
 Namespace Render
 Partial Public Class PageRenderer
 
-    ''' <summary>Connecting line (graphic primitive).</summary>
-    Public Const T_LINE As Integer = 31
-    ''' <summary>PID_SYM_POS: the reference symbol's coordinates.</summary>
-    Public Const PID_SYM_POS As Integer = 60762
 
 #Region "Path contacts"
 
     Private Sub DrawPathContactImage(ByVal variantRec As EdbRecord, ByVal f As EdbRecord, ByVal sheet As Sheet,
                                      ByVal sink As IDrawSink)
 
-        If _sheet Is Nothing OrElse _sheet.Kind <> Model.Sheet.PageKind.Wiring Then _
+        If _sheet Is Nothing OrElse _sheet.Kind <> SheetKind.Page Then _
             Exit Sub
 
         If f.GetInt(60147, 0) = 7 Then _
@@ -143,7 +139,7 @@ Partial Public Class PageRenderer
                 ' Another part with the same name and function definition but a different symbol
                 ' replaces this template's symbol, at variant 0. This happens only if that variant
                 ' exists, and designations and descriptions are kept.
-                Dim repl = _project.OtherParts(f).FirstOrDefault(Function(x) disgn = x.GetStr(PID_NAME) AndAlso
+                Dim repl = _project.OtherParts(f).FirstOrDefault(Function(x) disgn = x.GetString(PID_NAME) AndAlso
                                                                              lastFunc = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME)))
                 If repl IsNot Nothing Then
                     If repl.GetInt(PID_SYM_LIB, 0) <> ct.LibIndex OrElse repl.GetInt(PID_SYM_SYMBOL, 0) <> ct.Symbol Then
@@ -338,7 +334,7 @@ Partial Public Class PageRenderer
             If LayerVisible(t2) AndAlso ct.Designations.Count > 0 Then
                 Dim pageName = ct.Designations(0)
                 Dim template = ct
-                Dim refParts As List(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) pageName = x.GetStr(PID_NAME) AndAlso
+                Dim refParts As List(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) pageName = x.GetString(PID_NAME) AndAlso
                                                                                                template.Definition = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME))).ToList()
                 ' When any description is set, references are narrowed to parts using the same
                 ' symbol.
@@ -419,7 +415,7 @@ Partial Public Class PageRenderer
             For Each template In templates
                 If template.Designations.Count <> 0 Then
                     Dim name = template.Designations(0)
-                    Dim refParts As IEnumerable(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) name = x.GetStr(PID_NAME) AndAlso
+                    Dim refParts As IEnumerable(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) name = x.GetString(PID_NAME) AndAlso
                                                                                                           template.Definition = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME)))
                     Dim refSheet As Sheet = Nothing
                     Dim refRecord As EdbRecord = Nothing

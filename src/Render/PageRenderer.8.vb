@@ -6,9 +6,7 @@ Imports System.Globalization
 Namespace Render
 Partial Public Class PageRenderer
 
-    Public Const T_LINE As Integer = 31
 
-    Public Const PID_SYM_POS As Integer = 60762
 
     ''' <summary>
     ''' True only if every line endpoint of original, turned as (x, y) to (-y, x), is a line

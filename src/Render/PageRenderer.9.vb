@@ -5,14 +5,12 @@ Namespace Render
 
 Partial Public Class PageRenderer
 
-    Public Const T_LINE As Integer = 31
-    Public Const PID_SYM_POS As Integer = 60762
 
     ' Fixed nominal gap between a symbol and a chained piece of text
 
-    Private _Links As List(Of PageLink)
-    Private _Symbols As List(Of SymbolArea)
-    Private _ReportTags As List(Of ReportTag)
+    Private ReadOnly _Links As New List(Of PageLink)
+    Private ReadOnly _Symbols As New List(Of SymbolArea)
+    Private ReadOnly _ReportTags As New List(Of ReportTag)
 
     ' True while the records assigned to a report table area are drawn
 
@@ -338,7 +336,7 @@ Partial Public Class PageRenderer
                 Dim formEnt = instances.FirstOrDefault(Function(f) f IsNot area AndAlso
                     f.GetRef(&HF292) = pt.Value)
                 Dim pos = area.GetPointOrZero(&HF0D3)
-                Dim formArea = areas.FirstOrDefault(Function(a) a.Kind = pt.Value AndAlso
+                Dim formArea = areas.FirstOrDefault(Function(a) a.Kind = area.GetInt(&HF290, 0) AndAlso
                     a.Left <= pos.X AndAlso pos.X <= a.Right AndAlso a.Bottom <= pos.Y AndAlso pos.Y <= a.Top)
                 If formEnt IsNot Nothing AndAlso formArea IsNot Nothing Then
                     owner(formEnt) = formArea
@@ -381,7 +379,7 @@ Partial Public Class PageRenderer
             Try
                 For Each f In instances
                     If f.TypeId = T_TABLE OrElse owner.ContainsKey(f) Then Continue For
-                    SafeDraw(Sub() f.Draw(rowSink, Me), sheet, f)
+                    SafeDraw(Sub() DrawInstance(f, sheet, rowSink), sheet, f)
                 Next
             Finally
                 _reportFormName = Nothing
@@ -413,7 +411,7 @@ Partial Public Class PageRenderer
                     ' fails.
                     _inReportArea = True
                     Try
-                        SafeDraw(Sub() kv.Key.Draw(tblSink, Me), sheet, kv.Key)
+                        SafeDraw(Sub() DrawInstance(kv.Key, sheet, tblSink), sheet, kv.Key)
                     Finally
                         _inReportArea = False
                     End Try

@@ -13,7 +13,7 @@ Namespace Render
         Public Const T_GROUP As Integer = 26
         Public Const T_TEXT As Integer = 30
         Public Const T_LINE As Integer = 31
-        Public Const T_CIRCLE As Integer = 32
+        Public Const T_CIRCLE As Integer = 32       ' ellipse / arc
         Public Const T_POLYLINE As Integer = 34
         Public Const T_SPLINE As Integer = 44
         Public Const T_SYMBOLREF As Integer = 42
@@ -22,7 +22,7 @@ Namespace Render
         Public Const T_PROPTEXT As Integer = 53         ' PAGEPROPERTYTEXT (project/page names - title block)
         Public Const T_RECT As Integer = 89
         Public Const T_ROUNDRECT As Integer = 90
-        Public Const T_SIZEBOX As Integer = 142
+        Public Const T_SIZEBOX As Integer = 142     ' box-size marker of a symbol
         Public Const T_VIEWPORT As Integer = 190
         Public Const T_MODELPART As Integer = 191
         Public Const T_MODELLABEL As Integer = 167
@@ -178,6 +178,7 @@ Namespace Render
             ' the factor is the inverse, so a scale of 2 draws at 0.5.
             Dim textSink = If(_pageScale = 1.0, sink, New ScaledSink(sink, 1.0 / _pageScale, False, True))
             Dim connectionSink = If(_pageScale = 1.0, sink, New ScaledSink(sink, 1.0 / _pageScale, True, True))
+            _renderSink = sink : _pageSink = textSink
             _linkScale = 1.0 / _pageScale
             ' elements on the low layers (below 64) belong to the plot frame
             Dim isFrame As Func(Of EdbRecord, Boolean) = Function(x) x.GetInt(60405, 64) < 64

@@ -327,14 +327,14 @@ Namespace Render
                         g.InterpolationMode = InterpolationMode.HighQualityBicubic
                         g.DrawImage(src, New Rectangle(0, 0, w, h))
                     End Using
-                    Using ms As New IO.MemoryStream()
+                    Using ms As New System.IO.MemoryStream()
                         bmp.Save(ms, Imaging.ImageFormat.Png)
                         data = ms.ToArray()
                     End Using
                 End Using
             End Using
             ' data is captured, so every call of the factory gets a fresh stream.
-            Return XImage.FromStream(Function() New IO.MemoryStream(data))
+            Return XImage.FromStream(Function() New System.IO.MemoryStream(data))
         End Function
 
         Public Sub DrawImage(x1 As Double, y1 As Double, x2 As Double, y2 As Double,
