@@ -140,7 +140,7 @@ Partial Public Class PageRenderer
                 ' replaces this template's symbol, at variant 0. This happens only if that variant
                 ' exists, and designations and descriptions are kept.
                 Dim repl = _project.OtherParts(f).FirstOrDefault(Function(x) disgn = x.GetString(PID_NAME) AndAlso
-                                                                             lastFunc = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME)))
+                                                                             lastFunc = _project.FunctionDefinitionNumber(x))
                 If repl IsNot Nothing Then
                     If repl.GetInt(PID_SYM_LIB, 0) <> ct.LibIndex OrElse repl.GetInt(PID_SYM_SYMBOL, 0) <> ct.Symbol Then
                         If _project.SymbolVariant(repl.GetInt(PID_SYM_LIB, 0), repl.GetInt(PID_SYM_SYMBOL, 0), 0) IsNot Nothing Then
@@ -335,7 +335,7 @@ Partial Public Class PageRenderer
                 Dim pageName = ct.Designations(0)
                 Dim template = ct
                 Dim refParts As List(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) pageName = x.GetString(PID_NAME) AndAlso
-                                                                                               template.Definition = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME))).ToList()
+                                                                                               template.Definition = _project.FunctionDefinitionNumber(x)).ToList()
                 ' When any description is set, references are narrowed to parts using the same
                 ' symbol.
                 If template.Descriptions.Any(Function(d) Not String.IsNullOrEmpty(d)) Then
@@ -416,7 +416,7 @@ Partial Public Class PageRenderer
                 If template.Designations.Count <> 0 Then
                     Dim name = template.Designations(0)
                     Dim refParts As IEnumerable(Of EdbRecord) = _project.OtherParts(f).Where(Function(x) name = x.GetString(PID_NAME) AndAlso
-                                                                                                          template.Definition = _project.FunctionDefinitionNumber(x.GetStr(PID_FKT_NAME)))
+                                                                                                          template.Definition = _project.FunctionDefinitionNumber(x))
                     Dim refSheet As Sheet = Nothing
                     Dim refRecord As EdbRecord = Nothing
                     Dim refText As String = ReferenceTo(refParts, f, refSheet, refRecord, False, Not _project.XrefJustOne, False, False)
