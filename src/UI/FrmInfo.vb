@@ -19,11 +19,11 @@ Public Class FrmInfo
         AutoSizeMode = AutoSizeMode.GrowAndShrink
         Padding = New Padding(18)
 
-        Dim layout As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True,
+        Dim layout As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True, .Location = New Point(18, 18),
             .AutoSizeMode = AutoSizeMode.GrowAndShrink, .WrapContents = False}
         layout.Controls.Add(New Label With {.Text = My.Application.Info.Title, .AutoSize = True,
             .Font = New Font(Font.FontFamily, Font.SizeInPoints * 1.6F, FontStyle.Bold), .Margin = New Padding(0, 0, 0, 6)})
-        layout.Controls.Add(New Label With {.Text = Lang.GetText("About.Version", "Version {0}", VersionX(True)), .AutoSize = True})
+        layout.Controls.Add(New Label With {.Text = VersionX(True), .AutoSize = True})
         layout.Controls.Add(New Label With {.Text = Lang.GetText("About.What", "Viewer for EPLAN projects (.zw1, .elk, .edb)"),
             .AutoSize = True, .Margin = New Padding(0, 6, 0, 0)})
         If BETA Then
