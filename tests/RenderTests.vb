@@ -52,15 +52,19 @@ Public Class RenderTests
     End Function
 
     <Fact>
-    Public Sub PageObjectsReachTheDxfAtTheirCoordinates()
-        Dim r = Open()
+    Public Sub PageObjectsAndPlotFrameReachTheDxfAtTheirCoordinates()
+        ' a plot frame form (60901 = 255) with one text: drawn by default
+        Dim r = Open(Sub(db)
+                         Dim frame = db.Add("Form", 11, 702, New Props From {{60902, "FRAME2"}, {60901, 255}})
+                         db.Add("Instance", 30, 120, New Props From {{60402, frame}, {60501, Pt(250, 10)}, {60511, "FRAME TEXT"}, {60405, 10}})
+                     End Sub)
         Dim dxf As New DxfSink()
         r.Render(Page("1"), dxf)
         Dim e = DxfEntities(dxf)
         ' line, circle, text, rectangle (four lines) and the library symbol placed at (200, 60)
         For Each expected In {"LINE 20 20 120 20", "LINE 20 20 20 100", "CIRCLE 60 60 15", "TEXT Hello EDB",
                               "LINE 100 40 160 40", "LINE 160 40 160 80", "LINE 160 80 100 80", "LINE 100 80 100 40",
-                              "LINE 195 60 205 60", "CIRCLE 200 60 5"}
+                              "LINE 195 60 205 60", "CIRCLE 200 60 5", "TEXT FRAME TEXT"}
             Assert.Contains(expected, e)
         Next
         Assert.Empty(r.Failures)
