@@ -111,10 +111,9 @@ Public Class EdbWriter
             Using eod = File.Create(Path.Combine(Folder, t.Name & ".eod"))
                 For Each r In t.Records
                     Dim slot As New MemoryStream()
-                    slot.Write(BE(r.Ref.Id, 4), 0, 4) : slot.Write(BE(r.Ref.TypeId, 2), 0, 2)
-                    For Each f In fields.Skip(1)
-                        Dim p = r.Props.LastOrDefault(Function(x) x.Pid = f.Pid AndAlso Not x.IsUser)
-                        Dim b = FixedBytes(f.Type, f.Size, p?.Value)
+                    For Each f In fields
+                        Dim v = If(f.Pid = 60001, r.Ref, r.Props.LastOrDefault(Function(x) x.Pid = f.Pid AndAlso Not x.IsUser)?.Value)
+                        Dim b = FixedBytes(f.Type, f.Size, v)
                         slot.Write(b, 0, b.Length)
                     Next
                     Dim stream = StreamBytes(r.Props, fields)
