@@ -59,4 +59,16 @@ Public Class OpenProjectTests
         Assert.IsType(Of InvalidDataException)(ex.InnerException)
         Assert.Contains("Project.eox", ex.Message)
     End Sub
+
+    <Fact>
+    Public Sub DateFormatFromTheSettingsIsUsed()
+        Dim db = SampleProject.Build(Path.Combine(_dir, "Sample.edb"))
+        Dim settings = db.SubDb("Settings.xdb")
+        settings.Add("Setting", 3, 1, New Props From {{65503, "XEsSettingsGui.DateTimeFormat.Type"}, {65522, "1"}})
+        settings.Add("Setting", 3, 2, New Props From {{65503, "XEsSettingsGui.DateTimeFormat.Date.Separator1"}, {65522, "/"}})
+        db.Write()
+        _project = EplanProject.Open(_dir)
+        Dim d = DateTimeOffset.FromUnixTimeSeconds(1700000000).LocalDateTime
+        Assert.Equal(d.ToString("dd") & "/" & d.ToString("MM") & "." & d.ToString("yyyy"), _project.FormatDateTime(10021, "1700000000"))
+    End Sub
 End Class
