@@ -9,19 +9,32 @@ Public Class ExportTests
     Implements IDisposable
 
     Private ReadOnly _dir As String = SampleProject.TempFolder()
-    Private ReadOnly _project As EplanProject
-    Private ReadOnly _renderer As PageRenderer
-    Private ReadOnly _sheets As List(Of Sheet)
+    Private _project As EplanProject
+    Private _renderer As PageRenderer
+    Private _sheets As List(Of Sheet)
 
     Public Sub New()
-        SampleProject.Build(Path.Combine(_dir, "Sample.edb")).Write()
-        _project = EplanProject.Open(_dir)
+        Open(SampleProject.Build(Path.Combine(_dir, "Sample.edb")))
+    End Sub
+
+    Private Sub Open(db As EdbWriter)
+        db.Write()
+        _project?.Dispose()
+        _project = EplanProject.Open(db.Folder)
         _renderer = New PageRenderer(_project)
         _sheets = _project.Pages.ToList()
     End Sub
 
+    ''' <summary>The sample with a report page "3" (type 22, sorted first) naming -K1 in a device tag text.</summary>
+    Private Sub OpenWithReport()
+        Dim db = SampleProject.Build(Path.Combine(_dir, "Report.edb"))
+        Dim report = db.Add("Page", 12, 3, New Props From {{61101, "3"}, {60047, 22}, {11011, "Device list"}})
+        db.Add("PlaceHolderText", 30, 108, New Props From {{60402, report}, {60501, SampleProject.Pt(50, 150)}, {60511, "-K1"}, {60941, 20005}, {60961, 3.5}})
+        Open(db)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        _project.Dispose()
+        _project?.Dispose()
         Directory.Delete(_dir, True)
     End Sub
 
@@ -73,29 +86,41 @@ Public Class ExportTests
         Assert.DoesNotContain(p2, Function(e) e("0") = "TEXT" AndAlso e("1") = "Hello EDB")
     End Sub
 
+    ''' <summary>Per page the 1-based target pages of its links, e.g. "1|2,3|1".</summary>
+    Private Shared Function LinkTargets(doc As PdfDocument) As String
+        Dim pages = doc.Pages.Cast(Of PdfPage).ToList()
+        Return String.Join("|", pages.Select(Function(p) String.Join(",",
+            Enumerable.Range(0, p.Annotations.Count).Select(Function(i)
+                Dim dest = DirectCast(p.Annotations(i).Elements("/Dest"), PdfArray)
+                Return pages.FindIndex(Function(t) t.Reference Is dest.Elements(0)) + 1
+            End Function))))
+    End Function
+
     <Fact>
-    Public Sub SmartPdfHasLinksAndBookmarks()
+    Public Sub SmartPdfLinksAndBookmarksThePages()
+        OpenWithReport()
         Dim file = Path.Combine(_dir, "smart.pdf")
         Dim links = PdfExport.ExportPdf(_renderer, _project, _sheets, file, True)
         Using doc = PdfReader.Open(file, PdfDocumentOpenMode.ReadOnly)
-            Assert.Equal(2, doc.PageCount)
-            Assert.Equal(297 * 72 / 25.4, doc.Pages(0).Width.Point, 1)
-            ' The cross references of -K1 link page 1 to page 2 and back.
-            Assert.Equal(2, links)
-            Assert.Equal({1, 1}, doc.Pages.Cast(Of PdfPage).Select(Function(p) p.Annotations.Count))
-            Dim a1 = Assert.Single(doc.Outlines.Cast(Of PdfOutline))
-            Assert.Equal("A1 (Function A1)", a1.Title)
-            Assert.Equal({"1  First page", "2  Second page"}, a1.Outlines.Cast(Of PdfOutline).Select(Function(o) o.Title))
+            Assert.Equal(3, doc.PageCount)
+            Assert.Equal(297 * 72 / 25.4, doc.Pages(1).Width.Point, 1)
+            ' Report page "3": the tag -K1 → page "1" of its main function. Pages "1" and "2": the
+            ' symbols of -K1 → the report, the cross references → each other.
+            Assert.Equal("2|1,3|1,2", LinkTargets(doc))
+            Assert.Equal(5, links)
+            Dim titles = doc.Outlines.Cast(Of PdfOutline).Select(Function(o) o.Title & "[" & String.Join(",", o.Outlines.Cast(Of PdfOutline).Select(Function(c) c.Title)) & "]")
+            Assert.Equal({"3  Device list[]", "A1 (Function A1)[1  First page,2  Second page]"}, titles)
         End Using
     End Sub
 
     <Fact>
     Public Sub PlainPdfHasDrawingsOnly()
+        OpenWithReport()
         Dim file = Path.Combine(_dir, "plain.pdf")
         Assert.Equal(0, PdfExport.ExportPdf(_renderer, _project, _sheets, file, False))
         Using doc = PdfReader.Open(file, PdfDocumentOpenMode.ReadOnly)
-            Assert.Equal(2, doc.PageCount)
-            Assert.Equal({0, 0}, doc.Pages.Cast(Of PdfPage).Select(Function(p) p.Annotations.Count))
+            Assert.Equal(3, doc.PageCount)
+            Assert.Equal("||", LinkTargets(doc))
             Assert.Equal(0, doc.Outlines.Count)
         End Using
     End Sub
