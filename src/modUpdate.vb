@@ -154,9 +154,9 @@ Module modUpdate
         End If
         Try
             Using cts As New CancellationTokenSource(TimeSpan.FromMinutes(5))
-                Using response = CompanyClient.Send(New HttpRequestMessage(HttpMethod.Get, CompanyUrl & Info.DownUrl), HttpCompletionOption.ResponseHeadersRead, cts.Token)
+                Using response = CompanyClient.SendAsync(New HttpRequestMessage(HttpMethod.Get, CompanyUrl & Info.DownUrl), HttpCompletionOption.ResponseHeadersRead, cts.Token).GetAwaiter().GetResult()
                     response.EnsureSuccessStatusCode()
-                    Using s As IO.Stream = response.Content.ReadAsStream(cts.Token)
+                    Using s As IO.Stream = response.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                         Using f As New IO.FileStream(InstallerPath, IO.FileMode.Create, IO.FileAccess.Write)
                             s.CopyTo(f)
                         End Using
@@ -328,7 +328,7 @@ Module modUpdate
         Try
             Dim f = UpdateForm
             If f IsNot Nothing AndAlso Not f.IsDisposed AndAlso f.IsHandleCreated AndAlso f.InvokeRequired Then
-                Return f.Invoke(Of DialogResult)(Function() MessageBox.Show(Text, Title, MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1))
+                Return f.Invoke(New Func(Of DialogResult)(Function() MessageBox.Show(Text, Title, MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)))
             End If
             Return MessageBox.Show(Text, Title, MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
 
@@ -376,11 +376,11 @@ Module modUpdate
                         End If
 
                         Using cts As New CancellationTokenSource(RequestTimeOutMs)
-                            Using response As HttpResponseMessage = client.Send(request, HttpCompletionOption.ResponseHeadersRead, cts.Token)
+                            Using response As HttpResponseMessage = client.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, cts.Token).GetAwaiter().GetResult()
                                 If response.IsSuccessStatusCode Then
                                     sResponseUrl = response.RequestMessage.RequestUri.ToString
 
-                                    Using responseStream As Stream = response.Content.ReadAsStream(cts.Token)
+                                    Using responseStream As Stream = response.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                                         Using streamReader As New StreamReader(responseStream, System.Text.Encoding.UTF8)
                                             Return streamReader.ReadToEnd()
                                         End Using
@@ -421,17 +421,15 @@ Module modUpdate
     End Function
 
     Private Function BuildClient(PinCertificate As Boolean) As HttpClient
-        Dim handler As New SocketsHttpHandler With {
+        Dim handler As New HttpClientHandler With {
             .CookieContainer = tempCookies,
             .UseCookies = True,
             .AutomaticDecompression = DecompressionMethods.Deflate Or DecompressionMethods.GZip,
-            .AllowAutoRedirect = True,
-            .PooledConnectionIdleTimeout = TimeSpan.FromSeconds(20),
-            .ConnectTimeout = TimeSpan.FromMilliseconds(RequestTimeOutMs)
+            .AllowAutoRedirect = True
         }
         If PinCertificate Then
-            handler.SslOptions.CertificateRevocationCheckMode = X509RevocationMode.Online
-            handler.SslOptions.RemoteCertificateValidationCallback = AddressOf ValidateRemoteCertificate
+            handler.CheckCertificateRevocationList = True
+            handler.ServerCertificateCustomValidationCallback = AddressOf ValidateRemoteCertificate
         End If
         Dim client As New HttpClient(handler, True)
         client.DefaultRequestHeaders.UserAgent.ParseAdd(ProductTitle() & "/" & VersionX(True))
@@ -495,5 +493,10 @@ Module modUpdate
         End Try
     End Function
 
+    Public Function GetMD5FileHash(stream As IO.Stream) As String
+        Using md5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
+            Return BitConverter.ToString(md5.ComputeHash(stream)).Replace("-", "").ToLowerInvariant
+        End Using
+    End Function
 
 End Module

@@ -204,7 +204,7 @@ Public NotInheritable Class BugReport
             Dim d As Double = CType(v, Double)
             ' JSON has no NaN or Infinity, and the writer rejects them, so such values are written
             ' as text.
-            If Double.IsFinite(d) Then w.WriteNumberValue(Math.Round(d, 6)) Else w.WriteStringValue(d.ToString(CultureInfo.InvariantCulture))
+            If Not Double.IsNaN(d) AndAlso Not Double.IsInfinity(d) Then w.WriteNumberValue(Math.Round(d, 6)) Else w.WriteStringValue(d.ToString(CultureInfo.InvariantCulture))
          Case TypeOf v Is Single : w.WriteNumberValue(Math.Round(CSng(v), 6))
          Case TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short OrElse
               TypeOf v Is Byte OrElse TypeOf v Is UShort OrElse TypeOf v Is UInteger
@@ -220,7 +220,7 @@ Public NotInheritable Class BugReport
             w.WriteStartArray()
             For Each d As Double In CType(v, Double())
                ' Non-finite items become null so the positions of the other items stay unchanged.
-               If Double.IsFinite(d) Then w.WriteNumberValue(Math.Round(d, 6)) Else w.WriteNullValue()
+               If Not Double.IsNaN(d) AndAlso Not Double.IsInfinity(d) Then w.WriteNumberValue(Math.Round(d, 6)) Else w.WriteNullValue()
             Next
             w.WriteEndArray()
          Case TypeOf v Is EdbRef : w.WriteStringValue("ref " & ((CType(v, EdbRef)).ToString))
@@ -324,7 +324,7 @@ Public NotInheritable Class BugReport
       Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes(SignatureKey))
          ' The HMAC covers the compressed bytes exactly as sent, as 64 lower-case hex digits, so
          ' the server can check it before unpacking.
-         mac = Convert.ToHexString(hmac.ComputeHash(zipped)).ToLowerInvariant
+         mac = BitConverter.ToString(hmac.ComputeHash(zipped)).Replace("-", "").ToLowerInvariant
       End Using
       Dim ver As String = Application.ProductVersion
       ' If the URL already has a query, the parameters are appended with "&".
@@ -412,7 +412,7 @@ Friend NotInheritable Class Anonymiser
          ' The first 4 bytes of the hash give 8 hex digits, as in "page-1a2b3c4d". The same name
          ' always gives the same label, so identical names can still be matched up inside a
          ' report.
-         Return kind & "-" & Convert.ToHexString(hash, 0, 4).ToLowerInvariant
+         Return kind & "-" & BitConverter.ToString(hash, 0, 4).Replace("-", "").ToLowerInvariant
       End Using
    End Function
 
