@@ -130,6 +130,10 @@ Public Class ChangeBar
     ' The bar is as high as its wrapped texts or its buttons, whichever is higher.
     Private Sub FitHeight()
         Dim textWidth = Math.Max(50, ClientSize.Width - _buttons.Width)
+        ' A text longer than the bar is wide wraps instead of being cut off.
+        For Each l In _texts.Controls.OfType(Of Label)()
+            l.MaximumSize = New Size(Math.Max(20, textWidth - _texts.Padding.Horizontal - l.Margin.Horizontal), 0)
+        Next
         Dim h = Math.Max(_texts.GetPreferredSize(New Size(textWidth, 0)).Height, _buttons.PreferredSize.Height) + Padding.Vertical
         If Height <> h Then Height = h
     End Sub
