@@ -75,7 +75,7 @@ Namespace Model
         Public Property Wires As Integer
 
         Public Overrides Function ToString() As String
-            Return Lang.GetText("Layout.DuctFill", "fill {0:0} % ({1} of {2} wires at the fullest point)",
+            Return Lang.GetText("Layout.DuctFill", "fill {0:0.#} % ({1} of {2} wires at the fullest point)",
                                 100 * WireArea / DuctArea, WiresAtFullest, Wires)
         End Function
     End Class
