@@ -96,7 +96,6 @@ Public Class ChangeBar
         _texts.ResumeLayout()
         _reload.Visible = offerReload
         Visible = True
-        BringToFront()
         FitHeight()
         If hideAfterMs > 0 Then
             _hideTimer.Interval = hideAfterMs
@@ -129,7 +128,7 @@ Public Class ChangeBar
 
     ' The bar is as high as its wrapped texts or its buttons, whichever is higher.
     Private Sub FitHeight()
-        Dim textWidth = Math.Max(50, ClientSize.Width - _buttons.Width)
+        Dim textWidth = Math.Max(50, ClientSize.Width - _buttons.PreferredSize.Width)
         ' A text longer than the bar is wide wraps instead of being cut off.
         For Each l In _texts.Controls.OfType(Of Label)()
             l.MaximumSize = New Size(Math.Max(20, textWidth - _texts.Padding.Horizontal - l.Margin.Horizontal), 0)
