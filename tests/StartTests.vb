@@ -9,6 +9,7 @@ Public Class StartTests
     Private ReadOnly _dir As String = SampleProject.TempFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Program.ReadArguments({})
         Directory.Delete(_dir, True)
     End Sub
 
