@@ -13,23 +13,6 @@ Public Class StartTests
         Directory.Delete(_dir, True)
     End Sub
 
-    ''' <summary>Runs <paramref name="body"/> on a thread of its own (STA, WinForms' own synchronization
-    ''' context) and rethrows what it threw.</summary>
-    Private Shared Sub OnUiThread(body As Action)
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
-    End Sub
-
     Private Shared Iterator Function Sheets(nodes As TreeNodeCollection) As IEnumerable(Of Sheet)
         For Each n As TreeNode In nodes
             If TypeOf n.Tag Is Sheet Then Yield DirectCast(n.Tag, Sheet)
@@ -44,7 +27,7 @@ Public Class StartTests
         SampleProject.Build(Path.Combine(_dir, "Sample.edb")).Write()
         Program.ReadArguments({_dir})
         Dim names As List(Of String) = Nothing
-        OnUiThread(
+        UiThread.Run(
             Sub()
                 ' The beta notice (a message box before the window shows) is answered with OK.
                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}

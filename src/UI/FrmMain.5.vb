@@ -360,7 +360,7 @@ Partial Public Class FrmMain
 		End Try
 	End Sub
 
-	Private Sub MainForm_Load(sender As Object, e As EventArgs)
+	Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 		DEBUGmenu.Visible = False
 		' Placeholders, layer colors and connections start checked, and the right panel starts
 		' collapsed.
@@ -371,6 +371,10 @@ Partial Public Class FrmMain
 	End Sub
 
 	Private Sub ShowFormsTab()
+		' Checking the item adds the tab through ApplyDebugTabs; selecting it fills it.
+		_miDebugForms.Checked = True
+		_bottomTabs.SelectedTab = _tpForms
+		FillSelectedTab()
 	End Sub
 	'Show a ZW1 form into the preview.
 	Private Sub OnFormChosen(s As Sheet) Handles _formsPanel.SheetChosen
@@ -387,6 +391,35 @@ Partial Public Class FrmMain
 		ApplyDebugTabs()
 	End Sub
 	Private Sub ApplyDebugTabs()
+		' The tabs keep the menu's order; the bottom pane is collapsed when none is checked.
+		Dim at = 0
+		For Each t In {(_tpProps, _miDebugProperties), (_tpDevices, _miDebugDevices), (_tpArticles, _miDebugArticles),
+					   (_tpDatabase, _miDebugDatabase), (_tpForms, _miDebugForms)}
+			If Not t.Item2.Checked Then
+				_bottomTabs.TabPages.Remove(t.Item1)
+				Continue For
+			End If
+			If Not _bottomTabs.TabPages.Contains(t.Item1) Then _bottomTabs.TabPages.Insert(at, t.Item1)
+			at += 1
+		Next
+		_rightSplit.Panel2Collapsed = at = 0
+		FillSelectedTab()
+	End Sub
+
+	'Fill the tab shown, once per project.
+	Private Sub FillSelectedTab() Handles _bottomTabs.SelectedIndexChanged
+		If _project Is Nothing Then Return
+		Dim tp = _bottomTabs.SelectedTab
+		If tp Is _tpDevices AndAlso Not _devicesFilled Then
+			FillDevices() : _devicesFilled = True
+		ElseIf tp Is _tpArticles AndAlso Not _articlesFilled Then
+			FillArticles() : _articlesFilled = True
+		ElseIf tp Is _tpDatabase AndAlso Not _tablesFilled Then
+			FillTables() : _tablesFilled = True
+		ElseIf tp Is _tpForms AndAlso Not _formsFilled Then
+			_formsPanel.Fill(_project) : _formsFilled = True
+			If _canvas.Sheet IsNot Nothing AndAlso _canvas.Sheet.Kind = SheetKind.Form Then _formsPanel.SelectSheet(_canvas.Sheet)
+		End If
 	End Sub
 
 #Region "Update en Help"
