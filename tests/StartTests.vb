@@ -13,20 +13,38 @@ Public Class StartTests
         Directory.Delete(_dir, True)
     End Sub
 
-    ''' <summary>Runs <paramref name="body"/> on a thread of its own (STA, WinForms' own synchronization
-    ''' context) and rethrows what it threw.</summary>
-    Private Shared Sub OnUiThread(body As Action)
-        Dim failure As Exception = Nothing
+    ' Mono posts every WinForms synchronization context to the thread that made the first one, so the
+    ' windows of all tests live on one STA thread that stays for the whole run.
+    Private Shared ReadOnly UiWork As New Concurrent.BlockingCollection(Of Action)
+    Private Shared ReadOnly UiThread As Thread = StartUiThread()
+
+    Private Shared Function StartUiThread() As Thread
         Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
-                            End Sub)
+                                For Each a In UiWork.GetConsumingEnumerable()
+                                    a()
+                                Next
+                            End Sub) With {.IsBackground = True}
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        t.Join()
+        Return t
+    End Function
+
+    ''' <summary>Runs <paramref name="body"/> on the tests' UI thread (STA, WinForms' own synchronization
+    ''' context) and rethrows what it threw.</summary>
+    Friend Shared Sub OnUiThread(body As Action)
+        Dim failure As Exception = Nothing
+        Using done As New ManualResetEventSlim()
+            UiWork.Add(Sub()
+                           Try
+                               body()
+                           Catch ex As Exception
+                               failure = ex
+                           Finally
+                               done.Set()
+                           End Try
+                       End Sub)
+            done.Wait()
+        End Using
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
