@@ -558,6 +558,8 @@ Partial Public Class FrmMain
         _lblLayoutInfo.ToolTipText = Lang.GetText("Layout.Hint",
                                          "Left drag: rotate, right drag: pan, wheel: zoom, F / F5: fit, right click: menu, 1 / 3 / 7 / 0: views")
         _lblLayoutInfo.Visible = _navTabs.SelectedTab Is _tpLayout AndAlso Not String.IsNullOrEmpty(message)
+        ' Mono does not lay the strip out again by itself here; the label would overlap the status text.
+        _status.PerformLayout()
     End Sub
 
 End Class
