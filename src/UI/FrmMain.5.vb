@@ -141,7 +141,7 @@ Partial Public Class FrmMain
 			Return
 		End If
 		Try
-			Process.Start(New ProcessStartInfo(htm) With {.UseShellExecute = True})
+			Desktop.Open(htm)
 		Catch ex As Exception
 			AppLog.WriteError("Open help", ex)
 			MessageBox.Show(Me, ex.Message, "GalriLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -403,9 +403,7 @@ Partial Public Class FrmMain
 			If IO.File.Exists(sFile) = False Then
 				MessageBox.Show(Lang.GetText("Help.NoHistory", "No history file found."), Lang.GetText("Help.HistoryTitle", "History"), MessageBoxButtons.OK, MessageBoxIcon.Information)
 			Else
-				Process.Start(New ProcessStartInfo(sFile) With {
-				.UseShellExecute = True
-			})
+				Desktop.Open(sFile)
 			End If
 		Catch ex As Exception
 			AppLog.WriteError("ERR::MNUHELPHISTORY: ", ex)
@@ -420,9 +418,7 @@ Partial Public Class FrmMain
 			If IO.Directory.Exists(sPath) = False Then
 				MessageBox.Show(Lang.GetText("Help.NoLogs", "Log directory not found"), Lang.GetText("Help.LogsTitle", "Log files"), MessageBoxButtons.OK, MessageBoxIcon.Information)
 			Else
-				Process.Start(New ProcessStartInfo(sPath) With {
-				.UseShellExecute = True
-			})
+				Desktop.Open(sPath)
 			End If
 		Catch ex As Exception
 			AppLog.WriteError("ERR::MNUHELPLOGFILES", ex)
