@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Text.Json
 Imports GalriLia.Support
 Imports Stubs
@@ -55,5 +56,36 @@ Public Class SupportTests
         Finally
             server.Stop()
         End Try
+    End Sub
+    Private Shared Function CallUpdate(name As String, ParamArray args As Object()) As Object
+        Dim m = GetType(BugReport).Assembly.GetType("GalriLia.modUpdate").GetMethod(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
+        Return m.Invoke(Nothing, args)
+    End Function
+
+    ''' <summary>The update check's request goes through the company client (ValidateRemoteCertificate in force);
+    ''' the answer is read as needed, not needed, or for another program.</summary>
+    <Theory>
+    <InlineData("GalriLia", "GalriLia 1.0.0 beta", True)>
+    <InlineData("GalriLia", "GalriLia 1.2.3", False)>
+    <InlineData("Other", "GalriLia 1.0.0", True)>
+    Public Sub UpdateAnswerOfTheStandInIsRead(program As String, sent As String, needed As Boolean)
+        Dim installer = Path.Combine(_dir, "GalriLia.exe")
+        File.WriteAllText(installer, "installer")
+        Dim server = StandIn(AddressOf New UpdateServer(program, "1.2.3", installer, False).Handle)
+        Try
+            Dim answer = CStr(CallUpdate("Http_Request", "https://www.vendor.example:" & server.Port & "/prg_update.php?p=29&RAW&v=" & Uri.EscapeDataString(sent), "", False, ""))
+            Dim info = CallUpdate("ParseUpdateInfo", answer)
+            Assert.Equal({program, "1.2.3", needed.ToString}, {"Name", "Version", "UpdateNeeded"}.Select(Function(f) info.GetType.GetField(f).GetValue(info).ToString))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MD5OfAKnownFile()
+        File.WriteAllText(Path.Combine(_dir, "abc"), "abc")
+        Using s = File.OpenRead(Path.Combine(_dir, "abc"))
+            Assert.Equal("900150983cd24fb0d6963f7d28e17f72", CStr(CallUpdate("GetMD5FileHash", s)), ignoreCase:=True)
+        End Using
     End Sub
 End Class
