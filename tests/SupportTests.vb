@@ -32,6 +32,7 @@ Public Class SupportTests
             Dim png = Convert.FromBase64String(root.GetProperty("page").GetProperty("picture").GetString())
             Assert.Equal(New Byte() {137, 80, 78, 71}, png.Take(4).ToArray())
             Assert.Contains("""Xxxxx XXX""", json)
+            Assert.Contains("""99 X XX""", json)
             Assert.DoesNotContain("Hello EDB", json)
         End Using
     End Sub
