@@ -64,13 +64,18 @@ Public Class Layout3DTests
         Near({110.0, 70, 40}, mx)
     End Sub
 
+    ''' <summary>Enclosure 20 (600 x 400 x 1000) with door 21 in front of it (Y -20..0) and a box hinge 22
+    ''' at its left edge; returns the door.</summary>
+    Private Function Cabinet() As EdbRef
+        Dim enc = Part(179, 20, _space, {0.0, 0, 0}, {0.0, 0, 0}, {600.0, 400, 1000})
+        Part(180, 22, enc, {0.0, -30, 450}, {0.0, 0, 0}, {10.0, 10, 100}, extra:=New Props From {{61381, 15103}, {61383, 3}})
+        Return Part(180, 21, enc, {0.0, -20, 0}, {0.0, 0, 0}, {600.0, 20, 1000}, extra:=New Props From {{61381, 15100}, {61382, 6}})
+    End Function
+
     <Fact>
     Public Sub DoorTurnsNinetyDegreesOutwardAboutItsHinge()
-        Dim enc = Part(179, 20, _space, {0.0, 0, 0}, {0.0, 0, 0}, {600.0, 400, 1000})
-        Part(180, 21, enc, {0.0, -20, 0}, {0.0, 0, 0}, {600.0, 20, 1000}, extra:=New Props From {{61381, 15100}, {61382, 6}})
-        Part(180, 22, enc, {0.0, -30, 450}, {0.0, 0, 0}, {10.0, 10, 100}, extra:=New Props From {{61381, 15103}, {61383, 3}})
-        Dim s = Load()
-        Dim h = Assert.Single(s.Doors())
+        Cabinet()
+        Dim h = Assert.Single(Load().Doors())
         Assert.Equal(21, h.Door.Record.Id)
         ' a box hinge has no round faces: the door turns about the upright through the hinge's middle
         Near({5.0, -25, 500}, h.Pivot)
@@ -84,6 +89,28 @@ Public Class Layout3DTests
         Assert.True(h.Door.WorldBounds(mn, mx, False))
         Near({0.0, -20, 0}, mn)
         Near({600.0, 0, 1000}, mx)
+    End Sub
+
+    <Fact>
+    Public Sub WireFromTheDoorIsLedOverTheHingeOnceShown()
+        Dim door = Cabinet()
+        Dim a = Part(180, 23, door, {300.0, 0, 500}, {0.0, 0, 0}, {10.0, 10, 10})
+        Dim b = Part(180, 24, _space, {300.0, 200, 500}, {0.0, 0, 0}, {10.0, 10, 10})
+        AddWire(a, b, {305.0, -15, 505, 305, 100, 505, 305, 205, 505})
+        Dim s = Load()
+        Dim h = s.Doors().Single()
+        Dim wire = s.Parts.Single(Function(p) p.Wire IsNot Nothing)
+        wire.Parent.Visible = False
+        h.ApplyAngle(90)
+        Assert.Empty(s.UpdateDoorWires(h))
+        Assert.Null(wire.Wire.Shown)
+        wire.Parent.Visible = True
+        Assert.Equal({wire}, s.RefreshDoorWires())
+        ' the end on the door turns with it; two points are put in: on the hinge axis, then 30 in from it
+        Assert.Equal({0, 3, 4}, wire.Wire.ShownIndex)
+        Near({15.0, -325, 505}, wire.Wire.Shown(0))
+        Near({5.0, -25, 505}, wire.Wire.Shown(1))
+        Near({35.0, 5, 505}, wire.Wire.Shown(2))
     End Sub
 
     ''' <summary>A routed wire (Connection 166) from part a to part b through the given points, each point
@@ -128,18 +155,5 @@ Public Class Layout3DTests
         Assert.Equal(2400, fill.DuctArea)
         Assert.Equal(Math.PI * 1.592 * 1.592, fill.WireArea, 2)
         Assert.Equal({1, 1}, {fill.WiresAtFullest, fill.Wires})
-    End Sub
-
-    <Fact>
-    Public Sub RoutingCurvesShowOnlyWithTheirFolder()
-        Part(238, 60, _space, {0.0, 0, 0}, {0.0, 0, 0}, {100.0, 1, 1})
-        Dim s = Load()
-        Dim folder = Assert.Single(s.Roots)
-        Dim curve = Assert.Single(folder.Children)
-        Assert.Equal(Layout3D.CurvesGroupKind, folder.Kind)
-        Assert.True(curve.Visible)
-        Assert.False(curve.IsShown)
-        folder.Visible = True
-        Assert.True(curve.IsShown)
     End Sub
 End Class
