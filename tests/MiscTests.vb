@@ -9,21 +9,20 @@ Public Class MiscTests
         Directory.CreateDirectory(Lang.Folder)
         Dim file = Path.Combine(Lang.Folder, "xt.json")
         System.IO.File.WriteAllText(file, "{""_language"":""Testish"",""Misc.Yes"":""Ja""}")
+        Dim written As New List(Of String) From {file}
         Try
             Assert.Contains(("xt", "Testish"), Lang.Available())
             Lang.Load("xt")
             Assert.Equal("Ja", Lang.GetText("Misc.Yes", "Yes"))
             Assert.Equal("No 2", Lang.GetText("Misc.No", "No {0}", 2))
-            Dim written = Lang.WriteKeys()
-            Dim en = IO.File.ReadAllText(written(0)), missing = IO.File.ReadAllText(written(1))
+            written.AddRange(Lang.WriteKeys())
+            Dim en = IO.File.ReadAllText(written(1)), missing = IO.File.ReadAllText(written(2))
             Assert.Contains("""Misc.Yes"": ""Yes""", en)
             Assert.Contains("""Misc.No"": ""No {0}""", missing)
             Assert.DoesNotContain("Misc.Yes", missing)
         Finally
             Lang.Load("en")
-            For Each f In Directory.GetFiles(Lang.Folder, "xt*.json")
-                IO.File.Delete(f)
-            Next
+            written.ForEach(AddressOf IO.File.Delete)
         End Try
         Assert.Equal("Yes", Lang.GetText("Misc.Yes", "Yes"))
     End Sub
