@@ -281,7 +281,7 @@ Module modUpdate
     Private Sub OpenWebsite()
         Try
             Dim webSite As String = If(String.IsNullOrWhiteSpace(UpdateWebsiteUrl), CompanyUrl, UpdateWebsiteUrl)
-            Process.Start(New ProcessStartInfo() With {.FileName = webSite, .UseShellExecute = True})
+            Desktop.Open(webSite)
         Catch ex As Exception
         End Try
     End Sub

@@ -117,7 +117,7 @@ Partial Public Class FrmMain
     If Not opened OrElse Me.IsDisposed Then Return
     If MessageBox.Show(Me, Lang.GetText("Export.PdfOpen", "Open the PDF now?"), Lang.GetText("Export.Title", "Export"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
       Try
-        Process.Start(New ProcessStartInfo(pdfPath) With {.UseShellExecute = True})
+        Desktop.Open(pdfPath)
       Catch ex As Exception
         AppLog.WriteError("Open PDF", ex)
       End Try
