@@ -1,6 +1,6 @@
 Namespace UI
 ''' <summary>
-''' The bar above the page that tells the project was changed in EPLAN: a message, links to the
+''' The bar above the page that tells the project was changed on disk: a message, links to the
 ''' changed pages, a Reload button, the "reload automatically" check and a close button. It sets its
 ''' own texts (it is excluded from the automatic translation) and can hide itself after a time.
 ''' </summary>
@@ -114,7 +114,7 @@ Public Class ChangeBar
         _reload.Text = Lang.GetText("ChangeBar.Reload", "Reload")
         _auto.Text = Lang.GetText("ChangeBar.AutoReload", "Reload automatically")
         _tip.SetToolTip(_close, Lang.GetText("ChangeBar.Close", "Close; the project shown stays as it is"))
-        _tip.SetToolTip(_auto, Lang.GetText("ChangeBar.AutoReloadTip", "Show a project changed in EPLAN at once"))
+        _tip.SetToolTip(_auto, Lang.GetText("ChangeBar.AutoReloadTip", "Show a project changed on disk at once"))
     End Sub
 
     Private Shared Function TextLabel(text As String) As Label

@@ -24,7 +24,7 @@ Public Class FrmInfo
         layout.Controls.Add(New Label With {.Text = My.Application.Info.Title, .AutoSize = True,
             .Font = New Font(Font.FontFamily, Font.SizeInPoints * 1.6F, FontStyle.Bold), .Margin = New Padding(0, 0, 0, 6)})
         layout.Controls.Add(New Label With {.Text = VersionX(True), .AutoSize = True})
-        layout.Controls.Add(New Label With {.Text = Lang.GetText("About.What", "Viewer for EPLAN projects (.zw1, .elk, .edb)"),
+        layout.Controls.Add(New Label With {.Text = Lang.GetText("About.What", "Viewer for project databases (.zw1, .elk, .edb)"),
             .AutoSize = True, .Margin = New Padding(0, 6, 0, 0)})
         If BETA Then
             layout.Controls.Add(New Label With {.Text = Lang.GetText("About.Beta", "This is a beta version: some pages may not be drawn correctly."),
