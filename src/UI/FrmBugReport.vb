@@ -56,9 +56,9 @@ Partial Public Class FrmBugReport
         _txtEmail.MaxLength = 200
         grid.Controls.Add(_txtEmail)
 
-        Dim groupInclude As New GroupBox() With {.Text = Lang.GetText("Report.Include", "Send along"), .Dock = DockStyle.Fill,
-            .AutoSize = True, .Margin = New Padding(0, 8, 0, 0), .Padding = New Padding(8)}
-        Dim includePanel As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.TopDown,
+        Dim groupInclude As New GroupBox() With {.Text = Lang.GetText("Report.Include", "Send along"), .Dock = DockStyle.Top,
+            .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Margin = New Padding(0, 8, 0, 0), .Padding = New Padding(8)}
+        Dim includePanel As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .FlowDirection = FlowDirection.TopDown,
             .AutoSize = True, .WrapContents = False}
         _chkLog.Text = Lang.GetText("Report.IncludeLog", "The program's log of this session (user, computer and folder names taken out)")
         _chkLog.Checked = True
