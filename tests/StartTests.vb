@@ -13,6 +13,41 @@ Public Class StartTests
         Directory.Delete(_dir, True)
     End Sub
 
+    ' Mono posts every WinForms synchronization context to the thread that made the first one, so the
+    ' windows of all tests live on one STA thread that stays for the whole run.
+    Private Shared ReadOnly UiWork As New Concurrent.BlockingCollection(Of Action)
+    Private Shared ReadOnly UiThread As Thread = StartUiThread()
+
+    Private Shared Function StartUiThread() As Thread
+        Dim t As New Thread(Sub()
+                                For Each a In UiWork.GetConsumingEnumerable()
+                                    a()
+                                Next
+                            End Sub) With {.IsBackground = True}
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>Runs <paramref name="body"/> on the tests' UI thread (STA, WinForms' own synchronization
+    ''' context) and rethrows what it threw.</summary>
+    Friend Shared Sub OnUiThread(body As Action)
+        Dim failure As Exception = Nothing
+        Using done As New ManualResetEventSlim()
+            UiWork.Add(Sub()
+                           Try
+                               body()
+                           Catch ex As Exception
+                               failure = ex
+                           Finally
+                               done.Set()
+                           End Try
+                       End Sub)
+            done.Wait()
+        End Using
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+    End Sub
+
     Private Shared Iterator Function Sheets(nodes As TreeNodeCollection) As IEnumerable(Of Sheet)
         For Each n As TreeNode In nodes
             If TypeOf n.Tag Is Sheet Then Yield DirectCast(n.Tag, Sheet)
@@ -27,7 +62,7 @@ Public Class StartTests
         SampleProject.Build(Path.Combine(_dir, "Sample.edb")).Write()
         Program.ReadArguments({_dir})
         Dim names As List(Of String) = Nothing
-        UiThread.Run(
+        OnUiThread(
             Sub()
                 ' The beta notice (a message box before the window shows) is answered with OK.
                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}

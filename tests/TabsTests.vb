@@ -19,7 +19,7 @@ Public Class TabsTests
     ''' cleared again before closing, so the saved config keeps none.</summary>
     Private Sub WithMain(checks As String(), body As Action(Of Func(Of String, Control)))
         Program.ReadArguments({_dir})
-        UiThread.Run(
+        StartTests.OnUiThread(
             Sub()
                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}
                 AddHandler answer.Tick, Sub()
@@ -125,7 +125,7 @@ Public Class TabsTests
         SampleProject.Build(Path.Combine(_dir, "Sample.edb")).Write()
         Using project = EplanProject.Open(_dir)
             Dim articles As String() = Nothing, details As List(Of TreeNode) = Nothing
-            UiThread.Run(Sub()
+            StartTests.OnUiThread(Sub()
                              Using host As New Form, panel As New UI.SymbolPanel With {.Project = project, .Dock = DockStyle.Fill}
                                  host.Controls.Add(panel)
                                  host.Show()
