@@ -386,7 +386,7 @@ Partial Public Class FrmMain
         Dim shown = _canvas.Sheet
         ' The page is remembered by its stable key and a form by its name. RestoreAfterReload,
         ' called from ShowProject, uses this and then clears it.
-        _reloadState = (If(shown IsNot Nothing AndAlso shown.Kind = SheetKind.Page, PageKey(shown), Nothing),
+        _reloadState = (If(shown IsNot Nothing AndAlso shown.Kind = SheetKind.Page, shown.StableKey, Nothing),
             If(shown IsNot Nothing AndAlso shown.Kind = SheetKind.Form, shown.Name, Nothing),
             _canvas.SaveView(), _navTabs.SelectedTab)
         ' The history is kept as keys because its Sheet objects belong to the project that is

@@ -68,8 +68,8 @@ Partial Public Class FrmMain
 
 #Region "page tree"
 
-    ''' <summary>Text color of a changed page in the tree.</summary>
-    Private Shared ReadOnly ChangedPageColor As Color
+    ''' <summary>Text color of a changed page in the tree: the orange of the dot on its icon (ChangedIconKey).</summary>
+    Private Shared ReadOnly ChangedPageColor As Color = Color.FromArgb(235, 120, 0)
 
     ''' <summary>Stable identity of a tree node's path.</summary>
     ''' <remarks>Page nodes carry their <see cref="Sheet"/> as Tag; structure nodes are
