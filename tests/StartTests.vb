@@ -13,21 +13,9 @@ Public Class StartTests
         Directory.Delete(_dir, True)
     End Sub
 
-    ''' <summary>Runs <paramref name="body"/> on a thread of its own (STA, WinForms' own synchronization
-    ''' context) and rethrows what it threw.</summary>
+    ''' <summary>Runs <paramref name="body"/> on the tests' UI thread and rethrows what it threw.</summary>
     Private Shared Sub OnUiThread(body As Action)
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+        UiThread.Run(body)
     End Sub
 
     Private Shared Iterator Function Sheets(nodes As TreeNodeCollection) As IEnumerable(Of Sheet)
