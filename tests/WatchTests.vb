@@ -42,7 +42,7 @@ Public Class WatchTests
     Public Sub WatcherReportsATableChangeButNotALockFile()
         SampleProject.Build(_edb).Write()
         Dim reported As New List(Of String)
-        UiThread.Run(
+        StartTests.OnUiThread(
             Sub()
                 Using owner As New Form, watcher As New UI.ProjectWatcher(_edb, owner)
                     Dim h = owner.Handle
@@ -63,7 +63,7 @@ Public Class WatchTests
     Private Sub WhenChanged(change As Action, check As Action(Of Form, UI.ChangeBar))
         SampleProject.Build(_edb).Write()
         Program.ReadArguments({_dir})
-        UiThread.Run(
+        StartTests.OnUiThread(
             Sub()
                 ' The beta notice (a message box before the window shows) is answered with OK.
                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}
