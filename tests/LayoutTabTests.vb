@@ -39,16 +39,7 @@ Public Class LayoutTabTests
         Program.ReadArguments({_dir})
         StartTests.OnUiThread(
             Sub()
-                ' The beta notice (a message box before the window shows) is answered with OK.
-                Dim answer As New Windows.Forms.Timer With {.Interval = 100}
-                AddHandler answer.Tick, Sub()
-                                            For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x IsNot FrmMain).ToList()
-                                                f.DialogResult = DialogResult.OK
-                                            Next
-                                        End Sub
-                answer.Start()
-                Using main As New FrmMain()
-                    answer.Stop()
+                Using main = StartTests.NewMainWindow()
                     main.Show()
                     Dim tree = main.Controls.Find("_layoutPanel", True).Single().Controls.OfType(Of TreeView).Single()
                     Pump(Function() tree.Nodes.Count > 0)

@@ -29,6 +29,23 @@ Public Class StartTests
         Return t
     End Function
 
+    ''' <summary>FrmMain made as the start makes it, the beta notice (a message box before the window
+    ''' shows) answered with OK. Call on the UI thread.</summary>
+    Friend Shared Function NewMainWindow() As UI.FrmMain
+        Dim answer As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler answer.Tick, Sub()
+                                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x IsNot UI.FrmMain).ToList()
+                                        f.DialogResult = DialogResult.OK
+                                    Next
+                                End Sub
+        answer.Start()
+        Try
+            Return New UI.FrmMain()
+        Finally
+            answer.Stop()
+        End Try
+    End Function
+
     ''' <summary>Runs <paramref name="body"/> on the tests' UI thread (STA, WinForms' own synchronization
     ''' context) and rethrows what it threw.</summary>
     Friend Shared Sub OnUiThread(body As Action)
@@ -64,16 +81,7 @@ Public Class StartTests
         Dim names As List(Of String) = Nothing
         OnUiThread(
             Sub()
-                ' The beta notice (a message box before the window shows) is answered with OK.
-                Dim answer As New Windows.Forms.Timer With {.Interval = 100}
-                AddHandler answer.Tick, Sub()
-                                            For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x IsNot UI.FrmMain).ToList()
-                                                f.DialogResult = DialogResult.OK
-                                            Next
-                                        End Sub
-                answer.Start()
-                Using main As New UI.FrmMain()
-                    answer.Stop()
+                Using main = NewMainWindow()
                     main.Show()
                     Dim tree = DirectCast(main.Controls.Find("_tvPages", True).Single(), TreeView)
                     Dim until = Date.Now.AddSeconds(30)

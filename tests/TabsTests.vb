@@ -21,15 +21,7 @@ Public Class TabsTests
         Program.ReadArguments({_dir})
         StartTests.OnUiThread(
             Sub()
-                Dim answer As New Windows.Forms.Timer With {.Interval = 100}
-                AddHandler answer.Tick, Sub()
-                                            For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x IsNot UI.FrmMain).ToList()
-                                                f.DialogResult = DialogResult.OK
-                                            Next
-                                        End Sub
-                answer.Start()
-                Using main As New UI.FrmMain()
-                    answer.Stop()
+                Using main = StartTests.NewMainWindow()
                     Dim menu = DirectCast(main.Controls.Find("_menu", True).Single(), MenuStrip)
                     Dim debug = DirectCast(menu.Items.Cast(Of ToolStripItem).Single(Function(i) i.Name = "DEBUGmenu"), ToolStripMenuItem)
                     Dim item = Function(name As String) DirectCast(debug.DropDownItems(name), ToolStripMenuItem)

@@ -65,16 +65,7 @@ Public Class WatchTests
         Program.ReadArguments({_dir})
         StartTests.OnUiThread(
             Sub()
-                ' The beta notice (a message box before the window shows) is answered with OK.
-                Dim answer As New Windows.Forms.Timer With {.Interval = 100}
-                AddHandler answer.Tick, Sub()
-                                            For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) TypeOf x IsNot UI.FrmMain).ToList()
-                                                f.DialogResult = DialogResult.OK
-                                            Next
-                                        End Sub
-                answer.Start()
-                Using main As New UI.FrmMain()
-                    answer.Stop()
+                Using main = StartTests.NewMainWindow()
                     main.Show()
                     Dim tree = Find(Of TreeView)(main, "_tvPages")
                     Dim page1 = Function() Nodes(tree.Nodes).FirstOrDefault(Function(n) TypeOf n.Tag Is Sheet AndAlso DirectCast(n.Tag, Sheet).Name = "1")

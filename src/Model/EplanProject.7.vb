@@ -532,8 +532,7 @@ Partial Public Class EplanProject
     Private NotInheritable Class ArticlePartContext
         Public ExpectedLabel As String
         Public Function MatchesRecordLabel(r As EdbRecord) As Boolean
-            Return String.Equals(r.GetUser(22001, 0), ExpectedLabel, StringComparison.OrdinalIgnoreCase) OrElse
-                   String.Equals(r.GetString(62041), ExpectedLabel, StringComparison.OrdinalIgnoreCase)
+            Return New ArticleMatchContext With {.PartNumber = ExpectedLabel}.MatchesRecordValue(r)
         End Function
     End Class
 

@@ -22,11 +22,14 @@ Namespace UI
                     server = New NamedPipeServerStream(SingleInstance.PipeName, PipeDirection.InOut,
                         NamedPipeServerStream.MaxAllowedServerInstances, PipeTransmissionMode.Byte,
                         PipeOptions.Asynchronous)
-                    Await server.WaitForConnectionAsync(token)
+                    ' Mono ignores the token while waiting; disposing the server ends the wait.
+                    Using token.Register(AddressOf server.Dispose)
+                        Await server.WaitForConnectionAsync(token)
+                    End Using
                     ' Read a path and at the same time reply with whether this
                     ' instance is free to take it.
                     path = Await SingleInstance.ServeOneAsync(server, AddressOf IsIdleForCommand)
-                Catch ex As OperationCanceledException
+                Catch ex As Exception When TypeOf ex Is OperationCanceledException OrElse token.IsCancellationRequested
                     Exit While
                 Catch ex As Exception
                     AppLog.WriteError("Open handoff (listen)", ex)
