@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Threading
 Imports GalriLia.UI
 
 ''' <summary>Issue 9: the Layout tab. The sample project gets a layout space "Cabinet" holding an enclosure
@@ -42,23 +41,14 @@ Public Class LayoutTabTests
                 Using main = StartTests.NewMainWindow()
                     main.Show()
                     Dim tree = main.Controls.Find("_layoutPanel", True).Single().Controls.OfType(Of TreeView).Single()
-                    Pump(Function() tree.Nodes.Count > 0)
+                    StartTests.Pump(30, Function() tree.Nodes.Count > 0)
                     Dim tabs = DirectCast(main.Controls.Find("_navTabs", True).Single(), TabControl)
                     tabs.SelectedTab = DirectCast(main.Controls.Find("_tpLayout", True).Single(), TabPage)
-                    Pump(Function() False, 200)
+                    StartTests.Pump(0.2)
                     body(main, tree, DirectCast(main.Controls.Find("_view3D", True).Single(), View3D))
                     main.Close()
                 End Using
             End Sub)
-    End Sub
-
-    ''' <summary>Runs the message loop until <paramref name="done"/> (at most <paramref name="ms"/>).</summary>
-    Private Shared Sub Pump(done As Func(Of Boolean), Optional ms As Integer = 30000)
-        Dim until = Date.Now.AddMilliseconds(ms)
-        While Not done() AndAlso Date.Now < until
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
     End Sub
 
     <Fact>

@@ -65,13 +65,28 @@ Public Class StartTests
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
-    Private Shared Iterator Function Sheets(nodes As TreeNodeCollection) As IEnumerable(Of Sheet)
-        For Each n As TreeNode In nodes
-            If TypeOf n.Tag Is Sheet Then Yield DirectCast(n.Tag, Sheet)
-            For Each s In Sheets(n.Nodes)
-                Yield s
+    ''' <summary>Pumps messages until <paramref name="done"/> or the time is up; returns done().</summary>
+    Friend Shared Function Pump(seconds As Double, Optional done As Func(Of Boolean) = Nothing) As Boolean
+        Dim until = Date.Now.AddSeconds(seconds)
+        While Date.Now < until AndAlso (done Is Nothing OrElse Not done())
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+        Return done IsNot Nothing AndAlso done()
+    End Function
+
+    ''' <summary>Every node of a tree, depth first.</summary>
+    Friend Shared Iterator Function Nodes(items As TreeNodeCollection) As IEnumerable(Of TreeNode)
+        For Each n As TreeNode In items
+            Yield n
+            For Each c In Nodes(n.Nodes)
+                Yield c
             Next
         Next
+    End Function
+
+    Private Shared Function Sheets(items As TreeNodeCollection) As IEnumerable(Of Sheet)
+        Return Nodes(items).Select(Function(n) TryCast(n.Tag, Sheet)).Where(Function(x) x IsNot Nothing)
     End Function
 
     <Fact>
@@ -84,11 +99,7 @@ Public Class StartTests
                 Using main = NewMainWindow()
                     main.Show()
                     Dim tree = DirectCast(main.Controls.Find("_tvPages", True).Single(), TreeView)
-                    Dim until = Date.Now.AddSeconds(30)
-                    While Sheets(tree.Nodes).Count() < 2 AndAlso Date.Now < until
-                        Application.DoEvents()
-                        Thread.Sleep(20)
-                    End While
+                    Pump(30, Function() Sheets(tree.Nodes).Count() >= 2)
                     names = Sheets(tree.Nodes).Select(Function(s) s.Name).ToList()
                     main.Close()
                 End Using

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 
 ''' <summary>Issue 7: the bottom tabs, present as their DEBUG checks say, show the project's data; the symbol
 ''' panel shows a function's articles and their details.</summary>
@@ -30,11 +29,7 @@ Public Class TabsTests
                             item(c).Checked = True
                         Next
                         main.Show()
-                        Dim until = Date.Now.AddSeconds(30)
-                        While Not main.Text.Contains(" - ") AndAlso Date.Now < until
-                            Application.DoEvents()
-                            Thread.Sleep(20)
-                        End While
+                        StartTests.Pump(30, Function() main.Text.Contains(" - "))
                         Application.DoEvents()
                         body(Function(name) main.Controls.Find(name, True).Single())
                     Finally
@@ -123,21 +118,12 @@ Public Class TabsTests
                                  host.Show()
                                  panel.ShowFunction(project.Devices.Single().Functions.First())
                                  articles = Row(panel.ArticleList, "PN-001")
-                                 details = Flatten(DirectCast(panel.Controls.Find("_tvDetails", True).Single(), TreeView).Nodes).ToList()
+                                 details = StartTests.Nodes(DirectCast(panel.Controls.Find("_tvDetails", True).Single(), TreeView).Nodes).ToList()
                              End Using
                          End Sub)
             Assert.Equal({"PN-001", "1", "Contactor 3P 24V"}, articles)
             Assert.Contains(details, Function(n) TryCast(n.Tag, DetailNode)?.Value = "ACME")
         End Using
     End Sub
-
-    Private Shared Iterator Function Flatten(nodes As TreeNodeCollection) As IEnumerable(Of TreeNode)
-        For Each n As TreeNode In nodes
-            Yield n
-            For Each c In Flatten(n.Nodes)
-                Yield c
-            Next
-        Next
-    End Function
 
 End Class

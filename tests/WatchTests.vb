@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 
 ''' <summary>Issue 8: a folder project changed on disk is noticed (ProjectWatcher), read again, compared by page
 ''' fingerprints and offered in the change bar above the page; Reload shows the new reading on the same page.</summary>
@@ -15,25 +14,6 @@ Public Class WatchTests
         If Directory.Exists(_dir & "-other") Then Directory.Delete(_dir & "-other", True)
     End Sub
 
-    ''' <summary>Pumps messages until <paramref name="done"/> or the time is up; returns done().</summary>
-    Private Shared Function Pump(seconds As Double, Optional done As Func(Of Boolean) = Nothing) As Boolean
-        Dim until = Date.Now.AddSeconds(seconds)
-        While Date.Now < until AndAlso (done Is Nothing OrElse Not done())
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return done IsNot Nothing AndAlso done()
-    End Function
-
-    Private Shared Iterator Function Nodes(items As TreeNodeCollection) As IEnumerable(Of TreeNode)
-        For Each n As TreeNode In items
-            Yield n
-            For Each c In Nodes(n.Nodes)
-                Yield c
-            Next
-        Next
-    End Function
-
     Private Shared Function Find(Of T As Control)(main As Form, name As String) As T
         Return DirectCast(main.Controls.Find(name, True).Single(), T)
     End Function
@@ -47,12 +27,12 @@ Public Class WatchTests
                 Using owner As New Form, watcher As New UI.ProjectWatcher(_edb, owner)
                     Dim h = owner.Handle
                     AddHandler watcher.Changed, Sub(f) reported.Add(f)
-                    Pump(1)                                   ' the first table sample is the baseline
+                    StartTests.Pump(1)                                   ' the first table sample is the baseline
                     File.WriteAllText(Path.Combine(_edb, "Sample.lck"), "locked")
-                    Pump((UI.ProjectWatcher.PollMs + watcher.QuietMs) / 1000.0 + 1)
+                    StartTests.Pump((UI.ProjectWatcher.PollMs + watcher.QuietMs) / 1000.0 + 1)
                     Assert.Empty(reported)
                     File.AppendAllText(Path.Combine(_edb, "Page.eod"), "x")
-                    Assert.True(Pump(20, Function() reported.Count > 0), "no Changed after Page.eod changed")
+                    Assert.True(StartTests.Pump(20, Function() reported.Count > 0), "no Changed after Page.eod changed")
                 End Using
             End Sub)
         Assert.Equal("Page.eod", Path.GetFileName(reported.Single()))
@@ -68,15 +48,15 @@ Public Class WatchTests
                 Using main = StartTests.NewMainWindow()
                     main.Show()
                     Dim tree = Find(Of TreeView)(main, "_tvPages")
-                    Dim page1 = Function() Nodes(tree.Nodes).FirstOrDefault(Function(n) TypeOf n.Tag Is Sheet AndAlso DirectCast(n.Tag, Sheet).Name = "1")
-                    Assert.True(Pump(30, Function() page1() IsNot Nothing), "the project did not open")
+                    Dim page1 = Function() StartTests.Nodes(tree.Nodes).FirstOrDefault(Function(n) TypeOf n.Tag Is Sheet AndAlso DirectCast(n.Tag, Sheet).Name = "1")
+                    Assert.True(StartTests.Pump(30, Function() page1() IsNot Nothing), "the project did not open")
                     tree.SelectedNode = page1()
                     Dim file = Find(Of MenuStrip)(main, "_menu").Items.OfType(Of ToolStripMenuItem).First()
                     file.DropDownItems.OfType(Of ToolStripMenuItem).Single(Function(m) m.Name = "_miAutoReload").Checked = False
-                    Pump(1)                                   ' the watcher's baseline sample
+                    StartTests.Pump(1)                                   ' the watcher's baseline sample
                     change()
                     Dim bar = Find(Of UI.ChangeBar)(main, "_changeBar")
-                    Assert.True(Pump(25, Function() bar.Visible), "no change bar")
+                    Assert.True(StartTests.Pump(25, Function() bar.Visible), "no change bar")
                     check(main, bar)
                     main.Close()
                 End Using
@@ -107,12 +87,12 @@ Public Class WatchTests
                 Dim zoomed = (canvas.SaveView().Scale * 2, 5.0, 7.0)
                 canvas.RestoreView(zoomed)
                 AllControls(bar).OfType(Of Button).Single(Function(b) b.Text = "Reload").PerformClick()
-                Pump(1)
+                StartTests.Pump(1)
                 Assert.Equal("P=A1/1", canvas.Sheet.StableKey)
                 Assert.NotSame(before, canvas.Sheet)
                 Assert.Equal(zoomed, canvas.SaveView())
                 ' The changed page is marked in the tree until it is visited.
-                Dim marked = Nodes(Find(Of TreeView)(main, "_tvPages").Nodes).Where(Function(n) n.ForeColor.ToArgb() = Color.FromArgb(235, 120, 0).ToArgb())
+                Dim marked = StartTests.Nodes(Find(Of TreeView)(main, "_tvPages").Nodes).Where(Function(n) n.ForeColor.ToArgb() = Color.FromArgb(235, 120, 0).ToArgb())
                 Assert.Equal({"P=A1/2"}, marked.Select(Function(n) DirectCast(n.Tag, Sheet).StableKey))
             End Sub)
     End Sub
