@@ -333,7 +333,7 @@ Public Partial Class FrmStart
                         Lang.GetText("Start.NoMatch", "No recent project matches ""{0}"".", q))
     ' Both controls fill the same panel; bringing one to the front decides which covers the other.
     _lblEmpty.Visible = _list.Items.Count = 0
-    If _lblEmpty.Visible Then
+    If _list.Items.Count = 0 Then
       _lblEmpty.BringToFront()
     Else
       _list.BringToFront()
