@@ -100,9 +100,9 @@ Partial Public Class PageRenderer
                         ' through Distinct.
                         context.Excluded = stack.Select(AddressOf context.ResolveOwner).Distinct().ToList
                     Else
-                        Dim refPair As New RefPairFilter2(Nothing)
-                        refPair.FirstRef = f.GetRef(60982)
-                        refPair.SecondRef = f.GetRef(60984)
+                        Dim refPair As New RefPairFilter(Nothing)
+                        refPair.FromRef = f.GetRef(60982)
+                        refPair.ToRef = f.GetRef(60984)
                         Dim co = flagged.Where(AddressOf refPair.MatchesRefPair).ToList
                         ' When no flagged part matches both refs, all flagged parts are used
                         ' before the device restriction.

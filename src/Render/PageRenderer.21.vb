@@ -224,18 +224,6 @@ Partial Public Class PageRenderer
         End Function
     End Class
 
-    Private Class RefPairFilter2
-        Public FirstRef, SecondRef As EdbRef?
-
-        Public Sub New(other As RefPairFilter2)
-            If other IsNot Nothing Then FirstRef = other.FirstRef : SecondRef = other.SecondRef
-        End Sub
-
-        Public Function MatchesRefPair(x As EdbRecord) As Boolean
-            Return SameRef(x.GetRef(60982), FirstRef) AndAlso SameRef(x.GetRef(60984), SecondRef)
-        End Function
-    End Class
-
     Private Class PagesFilter
         Public Context As ChainRenderContext
         Public Pages As List(Of Sheet)
