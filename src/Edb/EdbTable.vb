@@ -174,11 +174,12 @@ Namespace Edb
             If s Is Nothing Then Return 0
             Dim n = Math.Min(_L, s.Length)
             Dim empty = True
-            ' This is the same unused test as SlotOffsets: the first six bytes are all zero.
+            ' This is the same unused test as SlotOffsets: the first six bytes are all zero, or the
+            ' flag byte at _L is zero.
             For i = 0 To Math.Min(5, n - 1)
                 If s(i) <> 0 Then empty = False : Exit For
             Next
-            If empty Then Return 0
+            If empty OrElse s(_L) = 0 Then Return 0
             h.AppendData(s, 0, n)
             With Meta
                 Dim f = .FixedLength
