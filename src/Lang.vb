@@ -344,9 +344,9 @@ Public NotInheritable Class Lang
         If Not Code.Equals("en", StringComparison.OrdinalIgnoreCase) Then
             Dim missing As New SortedDictionary(Of String, String)(StringComparer.Ordinal)
             For Each kv In en
-                ' An entry with an empty translation counts as present here, although T shows
+                ' An entry with an empty translation counts as missing here, since T shows
                 ' English for it.
-                If kv.Key <> "_language" AndAlso Not texts.ContainsKey(kv.Key) Then missing(kv.Key) = kv.Value
+                If kv.Key <> "_language" AndAlso (Not texts.ContainsKey(kv.Key) OrElse String.IsNullOrEmpty(texts(kv.Key))) Then missing(kv.Key) = kv.Value
             Next
             Dim missingPath = IO.Path.Combine(Folder, Code & ".missing.json")
             IO.File.WriteAllText(missingPath, Text.Json.JsonSerializer.Serialize(missing, json))
