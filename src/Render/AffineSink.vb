@@ -128,8 +128,9 @@ Namespace Render
             Dim p2 As Double = TY(x1, y1)
             Dim lenU As Double = Math.Sqrt(_a * _a + _b * _b)
             Dim lenV As Double = Math.Sqrt(_c * _c + _d * _d)
-            ' Size scales by the column lengths, and the angle by the direction of the mapped x
-            ' axis.
+            If Mirrored Then lenV = -lenV
+            ' Size scales by the column lengths, with the y extent reversed under a mirror, and
+            ' the angle by the direction of the mapped x axis.
             _inner.DrawImage(p1, p2, p1 + lenU * (x2 - x1), p2 + lenV * (y2 - y1), file, layer, angleRad + Math.Atan2(_b, _a))
         End Sub
 
