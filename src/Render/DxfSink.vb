@@ -95,7 +95,7 @@ Namespace Render
             If c.R < 80 AndAlso c.G > 120 AndAlso c.B > 120 Then Return 4
             If c.R < 80 AndAlso c.G < 80 AndAlso c.B > 150 Then Return 5
             If c.R > 150 AndAlso c.G < 80 AndAlso c.B > 150 Then Return 6
-            If c.R = c.G AndAlso c.G = c.B AndAlso c.R > 100 Then Return 8
+            If c.R = c.G AndAlso c.G = c.B AndAlso c.R > 100 AndAlso c.R < 255 Then Return 8
             Return 7
         End Function
 
