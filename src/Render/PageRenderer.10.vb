@@ -331,7 +331,7 @@ Namespace Render
               If(visitedTouch.Contains(CpKey(other.Owner, other.Index)), " (touching pair: no line)", ""))
           Else
             ' This runs for tracing only. A result with Owner 0 is read as nothing found.
-            Dim blk = (From q In candidates Where Math.Abs(If(stepX <> 0, (q.X - cp.X) * stepX, (q.Y - cp.Y) * stepY)) > 0.01 AndAlso (q.Dir = cp.Dir OrElse q.Dir = direction) Order By Math.Abs(If(stepX <> 0, (q.X - cp.X) * stepX, (q.Y - cp.Y) * stepY))).FirstOrDefault()
+            Dim blk = (From q In candidates Where If(stepX <> 0, (q.X - cp.X) * stepX, (q.Y - cp.Y) * stepY) > 0.01 AndAlso (q.Dir = cp.Dir OrElse q.Dir = direction) Order By If(stepX <> 0, (q.X - cp.X) * stepX, (q.Y - cp.Y) * stepY)).FirstOrDefault()
             TraceLine("CP  {0} dir {1}: no line{2}", CpText(cp), cp.Dir,
               If(blk.Owner = 0, " (nothing ahead)", ", blocked by " & CpText(blk) & " dir " & blk.Dir))
           End If
