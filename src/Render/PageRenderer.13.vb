@@ -74,7 +74,7 @@ Partial Public Class PageRenderer
     ''' cannot be decided. LeadsAway runs the same test but answers False when undecided.
     ''' </summary>
     Private Function LeadsTowards(ipId As Integer, wire As EdbRecord, devOwner As Integer) As Boolean
-        Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, 0) > 0 AndAlso r.Id = ipId)
+        Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, -1) >= 0 AndAlso r.Id = ipId)
         If ip Is Nothing Then Return True
         Dim pointsToDevice = Select1(ip.GetInt(PID_SYM_VARIANT, 0))
         If pointsToDevice = 0 Then Return True
@@ -98,7 +98,7 @@ Partial Public Class PageRenderer
     End Function
 
     Private Function LeadsAway(ipId As Integer, wire As EdbRecord, devOwner As Integer) As Boolean
-        Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, 0) > 0 AndAlso r.Id = ipId)
+        Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, -1) >= 0 AndAlso r.Id = ipId)
         If ip Is Nothing Then Return False
         Dim pointsToDevice = Select1(ip.GetInt(PID_SYM_VARIANT, 0))
         If pointsToDevice = 0 Then Return False
@@ -144,7 +144,7 @@ Partial Public Class PageRenderer
     Private Function LeadsNowhere(id As Integer) As Boolean
         Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.Id = id)
         If ip Is Nothing Then Return False
-        Dim others = _project.OtherParts(ip).Where(Function(r) r.TypeId = T_FUNCTION AndAlso r.GetInt(PID_SYM_VARIANT, 0) > 0).ToList()
+        Dim others = _project.OtherParts(ip).Where(Function(r) r.TypeId = T_FUNCTION AndAlso r.GetInt(PID_SYM_VARIANT, -1) >= 0).ToList()
         Return others.Count = 0 OrElse _project.ChainPartner(ip, others) Is Nothing
     End Function
 
