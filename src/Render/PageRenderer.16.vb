@@ -102,7 +102,7 @@ Partial Public Class PageRenderer
             ' A zero XRef number on either side counts as a match. The reference is dropped only
             ' when both numbers are non-zero and differ.
             If xrl <> 0 AndAlso r0.GetInt(61383, 0) <> 0 AndAlso r0.GetInt(61383, 0) <> xrl Then Return Nothing
-            If Not _project.XrefJustOne Then Return ReferenceTo(_project.NormalRepresentations(f).Where(Function(x) x.GetInt(61383) = xrl).ToList(), f, target, targetRec, False, True, True, False)
+            If Not _project.XrefJustOne Then Return ReferenceTo(_project.NormalRepresentations(f).Where(Function(x) xrl = 0 OrElse x.GetInt(61383) = 0 OrElse x.GetInt(61383) = xrl).ToList(), f, target, targetRec, False, True, True, False)
             Return ReferenceTo({r0}, f, target, targetRec, False, True, False, False)
         End If
         ' Overview representation: referenced when the XRef numbers agree.
@@ -202,7 +202,7 @@ Partial Public Class PageRenderer
             If b Is Nothing Then Return Nothing
             ' Nothing when neither the repeat nor its normal representation has an address 20400.
             If String.IsNullOrEmpty(f.GetUser(20400, 0)) AndAlso String.IsNullOrEmpty(b.GetUser(20400, 0)) Then Return Nothing
-            Return WiredPointText(b)
+            Return WiredPointText(b, noAddress)
         End If
         Dim ok = f.GetInt(61383, 0), inCable = f.GetInt(61381, 0) >= 300 AndAlso f.GetInt(61381, 0) < 400
         If inCable AndAlso Not asDrawn AndAlso Not String.IsNullOrEmpty(f.GetUser(20400, 0)) AndAlso _project.PageOf(f) IsNot Nothing Then
