@@ -55,9 +55,9 @@ Namespace Render
             Dim flags As Integer = f.GetInt(60792, 0)
             If (flags And T_TABLE) <> 0 Then Return NoSymbolTexts
             If Not f.Has(60792) AndAlso f.GetInt(61381, 0) = 401 Then Return NoSymbolTexts
+            If f.GetInt(60147, 0) = 8 Then Return NoSymbolTexts
             Dim arrangement As Integer = flags And 127
             If arrangement <> 0 Then Return arrangement
-            If f.GetInt(60147, 0) = 8 Then Return NoSymbolTexts
             If f.Table IsNot Nothing AndAlso String.Equals(f.Table.Name, "IPoint", StringComparison.OrdinalIgnoreCase) Then
                 Dim ipointArr As Integer = IPointArrangement(variantRec)
                 If ipointArr > 0 Then Return ipointArr
