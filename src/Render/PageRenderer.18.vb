@@ -56,7 +56,7 @@ Namespace Render
                     left = 0 : bottom = 0 : right = hw : top = hh
                 End If
             End If
-            Dim allowPortrait As Boolean = asImage
+            Dim allowPortrait As Boolean = False
             ' Landscape and portrait A4 and A3, then landscape A2 and A1, in millimetres; the
             ' first match wins.
             Dim pages As SizeF() = {New SizeF(297, 210), New SizeF(210, 297), New SizeF(420, 297), New SizeF(297, 420), New SizeF(594, 420), New SizeF(841, 594)}
