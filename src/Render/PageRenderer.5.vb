@@ -36,7 +36,7 @@ Partial Public Class PageRenderer
             DirectCast(p, EdbRecord).TypeId = T_TEXT OrElse DirectCast(p, EdbRecord).TypeId = T_TEXTBOX,
             TypeOf p Is EdbSubObject AndAlso (DirectCast(p, EdbSubObject).Kind = T_TEXT OrElse DirectCast(p, EdbSubObject).Kind = T_TEXTBOX))
         '  With a frame flag the T_CONNPOINT bit decides, else only texts wrap
-        Dim fitsOwn As Boolean = If(p.Has(60404), (p.GetInt(60404, 0) And T_CONNPOINT) <> 0, Not pIsText)
+        Dim fitsOwn As Boolean = If(p.Has(60404), (p.GetInt(60404, 0) And T_CONNPOINT) <> 0, pIsText)
         ' Wrapping needs a box width above zero and style bit 16. Texts without a box width keep
         ' their own line breaks.
         If boxWidth > 0.0 AndAlso (p.GetInt(60965, 0) And 16) <> 0 Then
@@ -317,6 +317,7 @@ Partial Public Class PageRenderer
                     Options.UseLayerColors Then
                 ' A node colour of 8 draws nothing of the symbol.
                 If col = 8 Then
+                    _symbolLineType = saveLt
                     Return
                 End If
                 _symbolColor = EplanColor(col)
