@@ -145,10 +145,11 @@ Namespace Render
                 DrawLine(l, t, l, b, widthMm, dash, color, layer)
                 DrawLine(r, t, r, b, widthMm, dash, color, layer)
                 If HasDash(dash) Then
+                    Dim wc As Double = Math.Max(MinWidthMm, If(Ok(widthMm), widthMm, 0.0))
                     For Each cp In {(l, t), (r, t), (l, b), (r, b)}
-                        ' Each square is widthMm wide and centred on its corner.
-                        FillRect(cp.Item1 - widthMm / 2, cp.Item2 - widthMm / 2,
-                                 cp.Item1 + widthMm / 2, cp.Item2 + widthMm / 2,
+                        ' Each square is one pen width wide and centred on its corner.
+                        FillRect(cp.Item1 - wc / 2, cp.Item2 - wc / 2,
+                                 cp.Item1 + wc / 2, cp.Item2 + wc / 2,
                                  color, layer)
                     Next
                 End If
