@@ -111,12 +111,14 @@ Namespace Render
             ' midA lies halfway along the arc in increasing angle. After mapping, it decides which
             ' way the new arc runs.
             Dim midA As Double = (startRad + endA) / 2
+            ' For a full turn the end point equals the start, so a quarter-turn point is used instead.
+            Dim full As Boolean = Math.Abs(endA - startRad - 2 * Math.PI) < 0.000000001
             Dim x1 As Double = MX(cx + r * Math.Cos(startRad))
             Dim y1 As Double = MY(cy + r * Math.Sin(startRad))
             Dim x2 As Double = MX(cx + r * Math.Cos(midA))
             Dim y2 As Double = MY(cy + r * Math.Sin(midA))
-            Dim x3 As Double = MX(cx + r * Math.Cos(endA))
-            Dim y3 As Double = MY(cy + r * Math.Sin(endA))
+            Dim x3 As Double = MX(cx + r * Math.Cos(If(full, startRad + Math.PI / 2, endA)))
+            Dim y3 As Double = MY(cy + r * Math.Sin(If(full, startRad + Math.PI / 2, endA)))
             ' This is four times the signed area of the mapped triangle; zero means the three
             ' points are collinear.
             Dim den As Double = 2 * (x1 * (y2 - y3) + x2 * (y3 - y1) + x3 * (y1 - y2))
@@ -128,6 +130,10 @@ Namespace Render
             Dim ux As Double = ((x1 * x1 + y1 * y1) * (y2 - y3) + (x2 * x2 + y2 * y2) * (y3 - y1) + (x3 * x3 + y3 * y3) * (y1 - y2)) / den
             Dim uy As Double = ((x1 * x1 + y1 * y1) * (x3 - x2) + (x2 * x2 + y2 * y2) * (x1 - x3) + (x3 * x3 + y3 * y3) * (x2 - x1)) / den
             Dim rr As Double = Math.Sqrt(Math.Pow(x1 - ux, 2) + Math.Pow(y1 - uy, 2))
+            If full Then
+                _inner.DrawCircle(ux, uy, rr, widthMm, dash, color, layer)
+                Return
+            End If
             Dim a1 As Double = Math.Atan2(y1 - uy, x1 - ux)
             Dim a2 As Double = Math.Atan2(y2 - uy, x2 - ux)
             Dim a3 As Double = Math.Atan2(y3 - uy, x3 - ux)
