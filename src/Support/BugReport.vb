@@ -205,7 +205,9 @@ Public NotInheritable Class BugReport
             ' JSON has no NaN or Infinity, and the writer rejects them, so such values are written
             ' as text.
             If Not Double.IsNaN(d) AndAlso Not Double.IsInfinity(d) Then w.WriteNumberValue(Math.Round(d, 6)) Else w.WriteStringValue(d.ToString(CultureInfo.InvariantCulture))
-         Case TypeOf v Is Single : w.WriteNumberValue(Math.Round(CSng(v), 6))
+         Case TypeOf v Is Single
+            Dim sv As Single = CSng(v)
+            If Not Single.IsNaN(sv) AndAlso Not Single.IsInfinity(sv) Then w.WriteNumberValue(Math.Round(sv, 6)) Else w.WriteStringValue(sv.ToString(CultureInfo.InvariantCulture))
          Case TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short OrElse
               TypeOf v Is Byte OrElse TypeOf v Is UShort OrElse TypeOf v Is UInteger
             ' Every listed integer type fits in a Long, including UInteger.
