@@ -119,6 +119,8 @@ Namespace UI
                 ShowProject(project, loader._projectPath, crc, Nothing)
             Catch ex As Exception
                 AppLog.WriteError("OpenProject " & loader._projectPath, ex)
+                ' A project that no form took over is released here.
+                If project IsNot Nothing AndAlso project IsNot _project Then project.Dispose()
                 _reloadState = Nothing
                 If IsDisposed Then Return
                 _loading.Stop()
