@@ -109,6 +109,7 @@ Public Partial Class FrmStart
     AddHandler _list.MouseMove, AddressOf OnListMouseMove
     AddHandler _list.MouseLeave, Sub() SetHot(-1)
     AddHandler _list.KeyDown, AddressOf OnListKeyDown
+    AddHandler _list.KeyPress, AddressOf OnListKeyPress
     ' Rows are laid out relative to the list width, so repaint on resize.
     AddHandler _list.Resize, Sub() _list.Invalidate()
 
@@ -635,6 +636,14 @@ Public Partial Class FrmStart
           End If
         End If
     End Select
+  End Sub
+
+  ' The character of a key that moved focus to the search box still arrives at the list; pass it on.
+  Private Sub OnListKeyPress(sender As Object, e As KeyPressEventArgs)
+    If _search.Focused AndAlso Not Char.IsControl(e.KeyChar) Then
+      _search.AppendText(e.KeyChar.ToString())
+      e.Handled = True
+    End If
   End Sub
 
   Private Sub OnSearchKeyDown(sender As Object, e As KeyEventArgs)
