@@ -431,7 +431,12 @@ Public Class SymbolPanel
             Dim text = If(d Is Nothing OrElse d.IsGroup, _tvDetails.SelectedNode.Text, d.Value)
             ' Groups copy their caption and details copy their value. Handled stops the tree's own
             ' key handling.
-            If Not String.IsNullOrEmpty(text) Then Clipboard.SetText(text)
+            If Not String.IsNullOrEmpty(text) Then
+                Try
+                    Clipboard.SetText(text)
+                Catch ex As ExternalException
+                End Try
+            End If
             e.Handled = True
         End If
     End Sub
