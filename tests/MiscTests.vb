@@ -8,18 +8,20 @@ Public Class MiscTests
     Public Sub LanguageFileTranslatesFallsBackAndWriteKeysListsTheKeysUsed()
         Directory.CreateDirectory(Lang.Folder)
         Dim file = Path.Combine(Lang.Folder, "xt.json")
-        System.IO.File.WriteAllText(file, "{""_language"":""Testish"",""Misc.Yes"":""Ja""}")
+        System.IO.File.WriteAllText(file, "{""_language"":""Testish"",""Misc.Yes"":""Ja"",""Misc.Blank"":""""}")
         Dim written As New List(Of String) From {file}
         Try
             Assert.Contains(("xt", "Testish"), Lang.Available())
             Lang.Load("xt")
             Assert.Equal("Ja", Lang.GetText("Misc.Yes", "Yes"))
             Assert.Equal("No 2", Lang.GetText("Misc.No", "No {0}", 2))
+            Assert.Equal("Blank", Lang.GetText("Misc.Blank", "Blank"))
             written.AddRange(Lang.WriteKeys())
             Dim en = IO.File.ReadAllText(written(1)), missing = IO.File.ReadAllText(written(2))
             Assert.Contains("""Misc.Yes"": ""Yes""", en)
             Assert.Contains("""Misc.No"": ""No {0}""", missing)
             Assert.DoesNotContain("Misc.Yes", missing)
+            Assert.Contains("""Misc.Blank"": ""Blank""", missing)
         Finally
             Lang.Load("en")
             written.ForEach(AddressOf IO.File.Delete)

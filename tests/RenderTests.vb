@@ -71,6 +71,15 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub TextWithABoxWidthAndTheWrapBitIsWrapped()
+        Dim r = Open(Sub(db) db.Add("Instance", 30, 108, New Props From {{60402, SampleProject.Page1}, {60501, Pt(30, 150)},
+            {60511, "alpha beta gamma"}, {60961, 3.5}, {60967, 15.0}, {60965, 16}}))
+        Dim dxf As New DxfSink()
+        r.Render(Page("1"), dxf)
+        Assert.Contains("TEXT gamma", DxfEntities(dxf))
+    End Sub
+
+    <Fact>
     Public Sub DeviceOnTwoPagesLinksEachPageToTheOther()
         Dim r = Open()
         r.Render(Page("1"), New DxfSink())

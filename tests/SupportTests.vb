@@ -23,7 +23,10 @@ Public Class SupportTests
 
     <Fact>
     Public Sub ReportHoldsPageCountPictureAndMaskedRecords()
-        SampleProject.Build(Path.Combine(_dir, "Sample.edb")).Write()
+        Dim db = SampleProject.Build(Path.Combine(_dir, "Sample.edb"))
+        ' a line on page 1 with a single-precision value that is not a number
+        db.Add("Instance", 31, 108, New Props From {{60402, SampleProject.Page1}, {60531, Pt(0, 0)}, {60532, Pt(5, 5)}, {60990, Single.NaN}})
+        db.Write()
         Using project = EplanProject.Open(_dir)
             Dim json = BugReport.Build(New BugReportOptions With {.Description = "Page 1 looks wrong", .IncludePicture = True, .IncludeLog = False},
                                        project, project.Pages(0), Nothing, "install")
@@ -34,6 +37,7 @@ Public Class SupportTests
             Assert.Contains("""Xxxxx XXX""", json)
             Assert.Contains("""99 X XX""", json)
             Assert.DoesNotContain("Hello EDB", json)
+            Assert.Contains("""NaN""", json)
         End Using
     End Sub
 
