@@ -106,7 +106,7 @@ Namespace UI
             Dim crcTask As Task(Of UInteger) = Task.Run(Of UInteger)(AddressOf loader.ComputeCrc)
 
             Try
-                project = Await Task.Run(Of EplanProject)(AddressOf loader.OpenProject2)
+                project = Await Task.Run(Of EplanProject)(AddressOf loader.Open)
                 Dim crc As UInteger = Await crcTask
 
                 ' If the user closed the application in the meantime, the form is already
@@ -174,7 +174,7 @@ Namespace UI
             Try
                 detector = New ChangeDetector(detector)
                 detector._projectOpener = opener
-                project = Await Task.Run(Of EplanProject)(AddressOf opener.OpenProject3)
+                project = Await Task.Run(Of EplanProject)(AddressOf opener.Open)
                 detector._project = project
                 detector._fingerprints = Await Task.Run(Of Dictionary(Of String, ULong))(AddressOf detector.GetFingerprints)
                 Dim crc As UInteger = Await Task.Run(Of UInteger)(AddressOf opener.ComputeCrc)
@@ -207,7 +207,7 @@ Namespace UI
                             pending.Changed.Add(k)
                         End If
                     Next
-                    pending.Removed = baselineCrcs.Keys.Where(AddressOf detector.IsNew).Count()
+                    pending.Removed = baselineCrcs.Keys.Where(AddressOf detector.IsRemoved).Count()
                     ' At most 10 keys are listed; with 12 changes the log shows 10 keys followed
                     ' by ", ...".
                     AppLog.Write("UI: changes read: {0} page(s) / form(s) changed or new{1}, {2} removed",

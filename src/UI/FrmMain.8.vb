@@ -61,7 +61,7 @@ Partial Public Class FrmMain
         ShowStartWindow()
     End Sub
 
-    Private Sub ToggleOpenWith2(sender As Object, e As EventArgs)
+    Private Sub HandleOpenWithClick(sender As Object, e As EventArgs)
         ToggleOpenWith()
     End Sub
 
@@ -105,7 +105,7 @@ Partial Public Class FrmMain
         Public _projectPath As String
         Public _progress As IProgress(Of LoadProgress)
 
-        Public Function OpenProject2() As EplanProject
+        Public Function Open() As EplanProject
             Return EplanProject.Open(_projectPath, _progress)
         End Function
 
@@ -126,7 +126,7 @@ Partial Public Class FrmMain
             _sourcePath = previous._sourcePath
         End Sub
 
-        Public Function OpenProject3() As EplanProject
+        Public Function Open() As EplanProject
             Return EplanProject.Open(_sourcePath)
         End Function
 
@@ -153,7 +153,7 @@ Partial Public Class FrmMain
         End Function
 
         ' True for a key of the shown project that the new reading no longer has (a removed page).
-        Public Function IsNew(key As String) As Boolean
+        Public Function IsRemoved(key As String) As Boolean
             Return Not _fingerprints.ContainsKey(key)
         End Function
     End Class

@@ -95,7 +95,7 @@ Partial Public Class FrmMain
         _miClose.ShortcutKeys = Keys.Control Or Keys.W
         _miOpenWith = New ToolStripMenuItem With {.Name = "_miOpenWith",
             .Text = "Show in Windows ""Open with"" (.zw1, .elk, .elp, .els)"}
-        AddHandler _miOpenWith.Click, AddressOf ToggleOpenWith2
+        AddHandler _miOpenWith.Click, AddressOf HandleOpenWithClick
         _miFile.DropDownItems.Insert(_miFile.DropDownItems.IndexOf(_miStartWindow) + 1, _miOpenWith)
         ' The check mark is re-read each time the File menu opens, because registration can change
         ' outside this window.
