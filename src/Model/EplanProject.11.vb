@@ -86,7 +86,7 @@ Partial Public Class EplanProject
                         ' The code divided by 100 gives the level. 1328 gives 13, so the text gets
                         ' the prefix "++". The array order 10, 11, 13, 12, 14, 15 fixes the output
                         ' order.
-                        Dim prefix = Select1(code \ 100)
+                        Dim prefix = LevelPrefix(code \ 100)
                         b.Append(prefix).Append(Text(txt))
                     End If
                 Next
@@ -180,7 +180,7 @@ Partial Public Class EplanProject
         Return Nothing
     End Function
 
-    Private Shared Function Select1(level As Integer) As String
+    Private Shared Function LevelPrefix(level As Integer) As String
 
         Select Case level
             Case 10 : Return "=="

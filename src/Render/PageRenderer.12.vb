@@ -373,9 +373,9 @@ Namespace Render
       For Each kv4 In connAdjBySymref
         nodeState = New ColorNodeState(nodeState)
         nodeState.Data = data
-        nodeState.Owner3 = kv4.Key
+        nodeState.Owner = kv4.Key
         Dim coNos = kv4.Value.Where(AddressOf nodeState.ConnectsToOwnerEndpoint).ToList
-        _nodesOnTop.Add(nodeState.Owner3)
+        _nodesOnTop.Add(nodeState.Owner)
         ' A node with an open start gets no colour or line type here, but it is still drawn on
         ' top.
         If coNos.Where(AddressOf data.IsOpenStart).ToList.Count > 0 Then _
@@ -385,21 +385,21 @@ Namespace Render
         Dim clr = CInt(coNos.Select(AddressOf data.GetStartIndex _
                     ).Where(Function(c) c >= 0).DefaultIfEmpty(-1).First)
         If clr >= 0 Then
-          _nodeColor(nodeState.Owner3) = clr
+          _nodeColor(nodeState.Owner) = clr
           Dim bt = CInt(coNos.Select(AddressOf data.GetRank _
                       ).Where(Function(t) t <> 0).DefaultIfEmpty(0).First)
-          If bt <> 0 Then _nodeLineType(nodeState.Owner3) = bt
+          If bt <> 0 Then _nodeLineType(nodeState.Owner) = bt
           Continue For
         End If
         If coNos.Count > 0 Then
           clr = CInt(coNos.Select(AddressOf data.GetShownColor _
                     ).Where(Function(c) c >= 0).DefaultIfEmpty(-1).First)
-          If clr >= 0 Then _nodeColor(nodeState.Owner3) = clr : Continue For
+          If clr >= 0 Then _nodeColor(nodeState.Owner) = clr : Continue For
           If coNos.Any(AddressOf data.IsHiddenAnchored) Then Continue For
         End If
         clr = CInt(kv4.Value.Select(AddressOf data.GetDisplayColor _
                     ).Where(Function(c) c >= 0).DefaultIfEmpty(-1).First)
-        If clr >= 0 Then _nodeColor(nodeState.Owner3) = clr
+        If clr >= 0 Then _nodeColor(nodeState.Owner) = clr
       Next
     End Sub
   End Class

@@ -76,7 +76,7 @@ Partial Public Class PageRenderer
     Private Function LeadsTowards(ipId As Integer, wire As EdbRecord, devOwner As Integer) As Boolean
         Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, -1) >= 0 AndAlso r.Id = ipId)
         If ip Is Nothing Then Return True
-        Dim pointsToDevice = Select1(ip.GetInt(PID_SYM_VARIANT, 0))
+        Dim pointsToDevice = VariantDirection(ip.GetInt(PID_SYM_VARIANT, 0))
         If pointsToDevice = 0 Then Return True
         Dim wPin As EdbRef? = wire.GetRef(60203), tPin As EdbRef? = wire.GetRef(60206)
         Dim pn As EdbRef? = Nothing
@@ -100,7 +100,7 @@ Partial Public Class PageRenderer
     Private Function LeadsAway(ipId As Integer, wire As EdbRecord, devOwner As Integer) As Boolean
         Dim ip = _project.Main.Records("IPoint").FirstOrDefault(Function(r) r.GetInt(PID_SYM_VARIANT, -1) >= 0 AndAlso r.Id = ipId)
         If ip Is Nothing Then Return False
-        Dim pointsToDevice = Select1(ip.GetInt(PID_SYM_VARIANT, 0))
+        Dim pointsToDevice = VariantDirection(ip.GetInt(PID_SYM_VARIANT, 0))
         If pointsToDevice = 0 Then Return False
         Dim wPin As EdbRef? = wire.GetRef(60203), tPin As EdbRef? = wire.GetRef(60206)
         Dim pn As EdbRef? = Nothing
@@ -129,7 +129,7 @@ Partial Public Class PageRenderer
     ''' 4 maps to -1, which pairs with a far page earlier in the list. 0 maps to 1, which pairs with
     ''' a later page. Anything else maps to 0, which means undecided.
     ''' </summary>
-    Private Shared Function Select1(v As Integer) As Integer
+    Private Shared Function VariantDirection(v As Integer) As Integer
         Select Case v
             Case 4 : Return -1
             Case 0 : Return 1

@@ -292,7 +292,7 @@ Partial Public Class PageRenderer
                         If Not _project.XrefJustOne Then
                             Dim image As New ComponentImageContext(Nothing)
                             image.Scope = scope
-                            image.Kind5 = f.GetInt(61381, 0)
+                            image.Kind = f.GetInt(61381, 0)
                             image.IsStrict = HasComponentContactImage(f) OrElse
                                 context.Candidates.Any(Function(x) (x.GetInt(60189, 0) And 1) <> 0 AndAlso HasComponentContactImage(x))
                             context.Excluded.AddRange(context.Candidates.Where(AddressOf image.IsUnlistedOtherKind).ToList)

@@ -306,23 +306,23 @@ Partial Public Class PageRenderer
 
     Private Class ComponentImageContext
         Public Scope As ExclusionScope
-        Public Kind5 As Integer
+        Public Kind As Integer
         Public IsStrict As Boolean
 
         Public Sub New(other As ComponentImageContext)
-            If other IsNot Nothing Then Scope = other.Scope : Kind5 = other.Kind5 : IsStrict = other.IsStrict
+            If other IsNot Nothing Then Scope = other.Scope : Kind = other.Kind : IsStrict = other.IsStrict
         End Sub
 
         ''' <summary>Unbound parts of another definition, unless a component contact image lists
         ''' them.</summary>
         Public Function IsUnlistedOtherKind(x As EdbRecord) As Boolean
             Return Not IsStrict AndAlso x.GetInt(60195, 0) = 2 AndAlso Not x.Has(60189) AndAlso
-                   x.GetInt(61381, 0) <> Kind5 AndAlso Not Scope.KeySet.Contains(NameKey(x)) AndAlso
+                   x.GetInt(61381, 0) <> Kind AndAlso Not Scope.KeySet.Contains(NameKey(x)) AndAlso
                    Not Scope.Context.Excluded.Contains(x)
         End Function
 
         Public Function IsUnexcludedKind(x As EdbRecord) As Boolean
-            Return x.GetInt(61381, 0) = Kind5 AndAlso (x.GetInt(60189, 0) And 1) = 0 AndAlso
+            Return x.GetInt(61381, 0) = Kind AndAlso (x.GetInt(60189, 0) And 1) = 0 AndAlso
                    Not Scope.Context.Excluded.Contains(x)
         End Function
     End Class
@@ -446,16 +446,16 @@ Partial Public Class PageRenderer
 
     Private Class ColorNodeState
         Public Data As ColorGroupData
-        Public Owner3 As Integer
+        Public Owner As Integer
 
         Public Sub New(other As ColorNodeState)
-            If other IsNot Nothing Then Data = other.Data : Owner3 = other.Owner3
+            If other IsNot Nothing Then Data = other.Data : Owner = other.Owner
         End Sub
 
-        ''' <summary>Segment i ends at a point of the symbol reference Owner3.</summary>
+        ''' <summary>Segment i ends at a point of the symbol reference Owner.</summary>
         Public Function ConnectsToOwnerEndpoint(i As Integer) As Boolean
             Dim s = Data.Segs(i)
-            Return (Not s.A.IsFunction AndAlso s.A.Owner = Owner3) OrElse (Not s.B.IsFunction AndAlso s.B.Owner = Owner3)
+            Return (Not s.A.IsFunction AndAlso s.A.Owner = Owner) OrElse (Not s.B.IsFunction AndAlso s.B.Owner = Owner)
         End Function
     End Class
 

@@ -19,21 +19,21 @@ Partial Public Class PageRenderer
     ' Size Box extents
     Private Shared Function SizeBox(f As EdbPropertySet, ByRef x1 As Double, ByRef y1 As Double,
             ByRef x2 As Double, ByRef y2 As Double) As Boolean
-        Dim test1 = f.GetPoint(&HEB1E)
-        Dim test2 = f.GetPoint(&HEB1F)
-        If test1 Is Nothing OrElse test2 Is Nothing Then Return False
+        Dim corner1 = f.GetPoint(&HEB1E)
+        Dim corner2 = f.GetPoint(&HEB1F)
+        If corner1 Is Nothing OrElse corner2 Is Nothing Then Return False
 
         ' Rejects non-finite or out-of-range coordinates so callers fall back or draw nothing
         ' rather than use a corrupt box.
-        For Each value In {test1.Value.X, test1.Value.Y, test2.Value.X, test2.Value.Y}
+        For Each value In {corner1.Value.X, corner1.Value.Y, corner2.Value.X, corner2.Value.Y}
             If Double.IsNaN(value) OrElse Double.IsInfinity(value) OrElse Math.Abs(value) > 1.0E+9 Then Return False
         Next
 
         ' The stored points may be any two opposite corners; sorting makes x1 ≤ x2 and y1 ≤ y2.
-        x1 = Math.Min(test1.Value.X, test2.Value.X)
-        x2 = Math.Max(test1.Value.X, test2.Value.X)
-        y1 = Math.Min(test1.Value.Y, test2.Value.Y)
-        y2 = Math.Max(test1.Value.Y, test2.Value.Y)
+        x1 = Math.Min(corner1.Value.X, corner2.Value.X)
+        x2 = Math.Max(corner1.Value.X, corner2.Value.X)
+        y1 = Math.Min(corner1.Value.Y, corner2.Value.Y)
+        y2 = Math.Max(corner1.Value.Y, corner2.Value.Y)
 
         Return True
     End Function
