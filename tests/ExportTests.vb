@@ -4,7 +4,7 @@ Imports System.IO
 Imports PdfSharpCore.Pdf
 Imports PdfSharpCore.Pdf.IO
 
-''' <summary>Issue 4: print preview and the image, DXF and PDF exports of the two-page sample.</summary>
+''' <summary>Print preview and the image, DXF and PDF exports of the two-page sample.</summary>
 Public Class ExportTests
     Implements IDisposable
 

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Issue 5: Layout3D.Load reads the layout spaces of a project with their part trees,
+''' <summary>Layout3D.Load reads the layout spaces of a project with their part trees,
 ''' shapes from the Block table, doors and routed wires.</summary>
 Public Class Layout3DTests
     Implements IDisposable

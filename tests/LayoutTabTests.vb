@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 Imports GalriLia.UI
 
-''' <summary>Issue 9: the Layout tab. The sample project gets a layout space "Cabinet" holding an enclosure
+''' <summary>The Layout tab. The sample project gets a layout space "Cabinet" holding an enclosure
 ''' and, inside it, a part of device -K1 (whose main function 17:201 is on page 1); FrmMain, made as the
 ''' start makes it, reads the layout in the background into its LayoutPanel.</summary>
 Public Class LayoutTabTests

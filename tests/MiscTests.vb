@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Pipes
 
-''' <summary>Issue 11: program language files, the hand-over to a running viewer, "Open with" and the project language.</summary>
+''' <summary>Program language files, the hand-over to a running viewer, "Open with" and the project language.</summary>
 Public Class MiscTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 
-''' <summary>Issue 2: a project opens through EplanProject.Open from a folder, an archive or a project file.</summary>
+''' <summary>A project opens through EplanProject.Open from a folder, an archive or a project file.</summary>
 Public Class OpenProjectTests
     Implements IDisposable
 

@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.IO
 
-''' <summary>Issue 3: PageRenderer draws the page objects into the program's sinks and records links,
+''' <summary>PageRenderer draws the page objects into the program's sinks and records links,
 ''' symbol areas and failures.</summary>
 Public Class RenderTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Threading
 
-''' <summary>Issue 6: the program starts. FrmMain, made as Sub Main makes it, opens the project given on the
+''' <summary>The program starts. FrmMain, made as Sub Main makes it, opens the project given on the
 ''' command line and lists its pages in the page tree.</summary>
 Public Class StartTests
     Implements IDisposable

@@ -4,7 +4,7 @@ Imports System.Text.Json
 Imports GalriLia.Support
 Imports Stubs
 
-''' <summary>Issue 10: Help > Report a problem (BugReport) and Help > Check for updates (modUpdate)
+''' <summary>Help > Report a problem (BugReport) and Help > Check for updates (modUpdate)
 ''' against the stand-ins in stubs/ (certificate made and trusted by stubs/make-cert.sh).</summary>
 Public Class SupportTests
     Implements IDisposable

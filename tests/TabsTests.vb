@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Issue 7: the bottom tabs, present as their DEBUG checks say, show the project's data; the symbol
+''' <summary>The bottom tabs, present as their DEBUG checks say, show the project's data; the symbol
 ''' panel shows a function's articles and their details.</summary>
 Public Class TabsTests
     Implements IDisposable

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Issue 8: a folder project changed on disk is noticed (ProjectWatcher), read again, compared by page
+''' <summary>A folder project changed on disk is noticed (ProjectWatcher), read again, compared by page
 ''' fingerprints and offered in the change bar above the page; Reload shows the new reading on the same page.</summary>
 Public Class WatchTests
     Implements IDisposable

@@ -4,7 +4,7 @@ Imports GalriLia.Model
 Namespace Render
 Partial Public Class PageRenderer
 
-    ''' <summary>TypeId of the function records among a device's parts (GUESS: the value the
+    ''' <summary>TypeId of the function records among a device's parts (the value the
     ''' project's own sample data uses).</summary>
     Private Const T_FUNCTION As Integer = 17
     ''' <summary>Sub-object kind of a symbol.</summary>
