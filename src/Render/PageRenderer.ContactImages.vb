@@ -194,7 +194,7 @@ Partial Public Class PageRenderer
                 ' The result is narrowed to designation matches if any match exists or if any
                 ' candidate carries 60185 text. When no candidate carries such text, all
                 ' candidates stay.
-                If named.Count > 0 OrElse candidates.Any(Function(rec) Not String.IsNullOrEmpty(rec.GetStrings(60185).FirstOrDefault())) Then
+                If named.Count > 0 OrElse candidates.Any(Function(rec) Not String.IsNullOrEmpty(rec.GetStrings(PID_NAME).FirstOrDefault())) Then
                     candidates = named
                 End If
             End If

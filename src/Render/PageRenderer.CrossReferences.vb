@@ -81,7 +81,7 @@ Partial Public Class PageRenderer
                 (x.GetInt(60189, 0) And 1) <> 0 AndAlso x.GetInt(60147, 0) <> 248).ToList
             If partKind = 3 AndAlso f.GetInt(60147, 0) = 254 Then
                 Dim named As New NamedKindFilter(Nothing)
-                named.Name = f.GetString(60185)
+                named.Name = f.GetString(PID_NAME)
                 named.Code = f.GetInt(61381, 0)
                 context.Excluded = context.Candidates.Where(AddressOf named.MatchesNameAndCode).ToList
             Else
@@ -90,7 +90,7 @@ Partial Public Class PageRenderer
                 If partKind = 2 AndAlso Not f.Has(60189) AndAlso IsMainReferenceKind(f) AndAlso flagged.Count > 0 Then
                     Dim labelGroup As New LabelGroupContext(Nothing)
                     labelGroup.Context = context
-                    labelGroup.Name = f.GetString(60185)
+                    labelGroup.Name = f.GetString(PID_NAME)
                     labelGroup.Code = f.GetInt(61381, 0)
                     Dim stack = context.Candidates.Where(AddressOf labelGroup.MatchesNamedSubDevice).ToList
                     ' A stack is used only when the anchor has a name. With an empty name, the
@@ -270,7 +270,7 @@ Partial Public Class PageRenderer
                         ' from 254-kind candidates only.
                         scope.KeySet = New HashSet(Of String)(context.Candidates.Where(
                             Function(x) x.GetInt(60147, 0) = 254).Select(
-                            Function(x) x.GetString(60185) & "|" & CStr(x.GetInt(61381, 0))))
+                            Function(x) x.GetString(PID_NAME) & "|" & CStr(x.GetInt(61381, 0))))
                         unbound = context.Candidates.Where(AddressOf scope.IsUnlistedUnbound).ToList
                         ' Unbound parts are added only when neither the anchor nor any bit-0
                         ' candidate has a component contact image.
@@ -333,7 +333,7 @@ Partial Public Class PageRenderer
                         If kindLabels.GroupCode <> 0 Then
                             For Each other In context.Candidates
                                 If other.GetInt(60147, 0) = 254 AndAlso _project.RootGroup(other) = kindLabels.GroupCode Then
-                                    kindLabels.KeySet.Add(other.GetString(60185) & "|" & CStr(other.GetInt(61381, 0)))
+                                    kindLabels.KeySet.Add(other.GetString(PID_NAME) & "|" & CStr(other.GetInt(61381, 0)))
                                 End If
                             Next
                         End If

@@ -222,7 +222,7 @@ Namespace Render
                     Case T_TEXT, T_TEXTBOX
                         Dim t0 = TrimTrailingBreaks(_project.PageTextOf(o))
                         If Not String.IsNullOrEmpty(t0) Then DrawTextObject(o, layerRec, o.GetPointOrZero(60501), t0, cl, ln, s, 0.0, 0)
-                    Case 91
+                    Case T_IMAGE
                         Dim p0 = o.GetPointOrZero(61651)
                         Dim p1 = o.GetPointOrZero(61652)
                         Dim file = ResolveImage(o.GetString(61671))
@@ -283,7 +283,7 @@ Namespace Render
             Select Case r.TypeId
                 ' These types are drawn as nothing on purpose, and they are also kept out of the
                 ' Unhandled count.
-                Case 26, 48, 98, 142
+                Case T_GROUP, T_CONNPOINT, T_DIMGROUP, T_SIZEBOX
                 Case T_LINE
                     Dim p0 = r.GetPointOrZero(60531)
                     Dim p1 = r.GetPointOrZero(60532)
@@ -339,9 +339,9 @@ Namespace Render
                     DrawCircleObject(r, lw, ls, cl, ln, sink)
                 Case T_POLYLINE
                     DrawPolylineObject(r, lw, ls, cl, ln, sink, False)
-                Case 44
+                Case T_SPLINE
                     DrawSplineObject(r, lw, ls, cl, ln, sink)
-                Case 90
+                Case T_ROUNDRECT
                     ' A rounded rectangle is drawn only for relocated sheet objects.
                     If relocate Then DrawRoundedRect(r, lw, ls, cl, ln, sink)
                 Case T_TEXT, T_PROPTEXT, T_TEXTBOX
@@ -381,7 +381,7 @@ Namespace Render
                             TextAngle(r) * 180.0 / Math.PI, JustificationOf(r, layerRec),
                             r.GetInt(60773, 0), sheet.Levels)
                     End If
-                Case 91
+                Case T_IMAGE
                     ' EPLAN bitmap (image link 61671, rectangle 61651/52, value 61653)
                     Dim p0 = r.GetPointOrZero(61651)
                     Dim p1 = r.GetPointOrZero(61652)
@@ -397,7 +397,7 @@ Namespace Render
                             sink.DrawText(Math.Min(p0.X, p1.X), Math.Max(p0.Y, p1.Y) - 0.6, ip, 1.4, 0,
                                           HAlign.Left, VAlign.Top, Color.Black, ln, FontStyle.Regular)
                     End If
-                Case 268
+                Case T_QRCODE
                     ' QR code: matrix from the own encoder, else frame with QR.
                     Dim p0 = r.GetPointOrZero(61651)
                     Dim p1 = r.GetPointOrZero(61652)
@@ -412,13 +412,13 @@ Namespace Render
                         DrawQr(m, Math.Min(p0.X, p1.X), Math.Min(p0.Y, p1.Y),
                                Math.Abs(p1.X - p0.X), Math.Abs(p1.Y - p0.Y), ln, sink)
                     End If
-                Case 42
+                Case T_SYMBOLREF
                     DrawSymbolGraphics(r, sheet, sink)
-                Case 190
+                Case T_VIEWPORT
                     DrawViewport(r, sink)
-                Case 191
+                Case T_MODELPART
                     DrawModelPart(r, sheet, sink)
-                Case 97
+                Case T_DIMENSION
                     DrawDimension(r, sheet, cl, lw, ln, layerRec, sink)
                 Case T_BLOCKREF     ' block placement incl. position/scale
                     DrawBlockPlacement(r, sheet, sink)

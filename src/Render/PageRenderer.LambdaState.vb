@@ -16,7 +16,7 @@ Partial Public Class PageRenderer
     End Function
 
     Private Shared Function NameKey(x As EdbRecord) As String
-        Return x.GetString(60185) & "|" & CStr(x.GetInt(61381, 0))
+        Return x.GetString(PID_NAME) & "|" & CStr(x.GetInt(61381, 0))
     End Function
 
 #Region "Texts"
@@ -83,7 +83,7 @@ Partial Public Class PageRenderer
         Public Definition As Integer
 
         Public Function MatchesSymbol(r As EdbRecord) As Boolean
-            Return SameName(r.GetStrings(60185).FirstOrDefault(), Designation) AndAlso
+            Return SameName(r.GetStrings(PID_NAME).FirstOrDefault(), Designation) AndAlso
                    r.GetInt(61381, -1) = Definition AndAlso Context.Renderer.HasSymbol(r)
         End Function
     End Class
@@ -97,7 +97,7 @@ Partial Public Class PageRenderer
         End Function
 
         Public Function MatchesDesignationText(r As EdbRecord) As Boolean
-            Return SameName(r.GetStrings(60185).FirstOrDefault(), Designation)
+            Return SameName(r.GetStrings(PID_NAME).FirstOrDefault(), Designation)
         End Function
 
         Public Function MatchesStandsFor(r As EdbRecord) As Boolean
@@ -205,7 +205,7 @@ Partial Public Class PageRenderer
         End Sub
 
         Public Function MatchesNameAndCode(x As EdbRecord) As Boolean
-            Return SameName(x.GetString(60185), Name) AndAlso x.GetInt(61381, 0) = Code
+            Return SameName(x.GetString(PID_NAME), Name) AndAlso x.GetInt(61381, 0) = Code
         End Function
     End Class
 
@@ -219,7 +219,7 @@ Partial Public Class PageRenderer
         End Sub
 
         Public Function MatchesNamedSubDevice(x As EdbRecord) As Boolean
-            Return SameName(x.GetString(60185), Name) AndAlso x.GetInt(61381, 0) = Code AndAlso
+            Return SameName(x.GetString(PID_NAME), Name) AndAlso x.GetInt(61381, 0) = Code AndAlso
                    EplanProject.SameSubDevice(x, Context.Anchor)
         End Function
     End Class

@@ -223,18 +223,18 @@ Partial Public Class PageRenderer
         For Each s In b.SubObjects
             Dim pts As New List(Of PointD)
             Select Case s.Kind
-                Case 144 ' nested part: its block extends the extent of the parent
+                Case T_BLOCKREF ' nested part: its block extends the extent of the parent
                     Dim p = s.GetPointOrZero(PID_SYM_POS)
                     GrowBlockExtent(s.GetRef(60009), ox + p.X, oy + p.Y, depth + 1, e)
-                Case 31 ' line
+                Case T_LINE
                     pts.Add(s.GetPointOrZero(60531))
                     pts.Add(s.GetPointOrZero(60532))
-                Case 89, T_IMAGE
+                Case T_RECT, T_IMAGE
                     pts.Add(s.GetPointOrZero(61651))
                     pts.Add(s.GetPointOrZero(61652))
-                Case 34 ' polyline
+                Case T_POLYLINE
                     pts.AddRange(EplanProject.PolylineVertices(s))
-                Case 32 ' circle
+                Case T_CIRCLE
                     Dim c = s.GetPointOrZero(60555), q = s.GetPointOrZero(60556)
                     ' q is a vector from the center to the rim. Example: q = (3, 4) gives radius
                     ' 5.

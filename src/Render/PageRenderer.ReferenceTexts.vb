@@ -181,7 +181,7 @@ Partial Public Class PageRenderer
         Dim dn As String
         If tft = 100 OrElse tft = 101 Then ' named pin of the plug/device
             dn = t.GetUser(20030, 0)
-            If String.IsNullOrEmpty(dn) Then dn = t.GetString(60185)
+            If String.IsNullOrEmpty(dn) Then dn = t.GetString(PID_NAME)
         Else
             dn = EplanProject.PointDesignation(t, pt)
         End If
@@ -207,12 +207,12 @@ Partial Public Class PageRenderer
         Dim ok = f.GetInt(61383, 0), inCable = f.GetInt(61381, 0) >= 300 AndAlso f.GetInt(61381, 0) < 400
         If inCable AndAlso Not asDrawn AndAlso Not String.IsNullOrEmpty(f.GetUser(20400, 0)) AndAlso _project.PageOf(f) IsNot Nothing Then
             ' Among the matching parts the one on the first page, leftmost, decides.
-            Dim tb = f.GetString(60185)
+            Dim tb = f.GetString(PID_NAME)
             Dim cab = f.GetUser(20400, 0)
             ' Adding f itself keeps the sequence non-empty, so First cannot throw. OrderBy is
             ' stable, so parts with equal page and X keep their OtherParts order and f comes last.
             Dim least = _project.OtherParts(f).
-                Where(Function(x) x.GetString(60185) = tb AndAlso x.GetUser(20400) = cab AndAlso x.GetInt(61383) = ok).
+                Where(Function(x) x.GetString(PID_NAME) = tb AndAlso x.GetUser(20400) = cab AndAlso x.GetInt(61383) = ok).
                 Concat({f}).
                 OrderBy(Function(x) _project.Pages.IndexOf(_project.PageOf(x))).
                 ThenBy(Function(x) x.GetPointOrZero(PID_SYM_POS).X).First()
@@ -235,7 +235,7 @@ Partial Public Class PageRenderer
         If t IsNot Nothing AndAlso t.GetInt(61381, 0) = 1302 Then
             ' Strip: the index counts only when all rows are named; with all rows
             ' unnamed the index is irrelevant.
-            Dim rt As List(Of String) = t.GetStrings(60185)
+            Dim rt As List(Of String) = t.GetStrings(PID_NAME)
             strip = rt.Count > 0 AndAlso rt.All(Function(x) Not String.IsNullOrEmpty(x)) AndAlso ind >= 0 AndAlso ind < rt.Count
             ' A strip whose rows are all unnamed is still referenced, with index -1 so no row
             ' designation is chosen. A strip with some named and some unnamed rows gets no tag and
@@ -285,7 +285,7 @@ Partial Public Class PageRenderer
             If m.GetInt(61381, 0) <> 101 Then Continue For
             Dim mtg = _project.ResolveFunctionProperty(20010, 0, m, 0) ' possibly from the main function
             Dim mtd = m.GetUser(20030, 0)
-            If String.IsNullOrEmpty(mtd) Then mtd = m.GetString(60185)
+            If String.IsNullOrEmpty(mtd) Then mtd = m.GetString(PID_NAME)
             Dim t = mtg & If(String.IsNullOrEmpty(mtd), "", ":" & mtd)
             Dim mtp = _project.PageOf(m)
             If mtp IsNot Nothing Then

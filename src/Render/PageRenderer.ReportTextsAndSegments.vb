@@ -138,20 +138,20 @@ Namespace Render
     Private Shared Function ObjectBounds(r As EdbRecord) As RectangleF?
       Dim a As PointD, b As PointD
       Select Case r.TypeId
-        Case 31
+        Case T_LINE
           a = r.GetPointOrZero(60531) : b = r.GetPointOrZero(60532)
-        Case 89, 91, 268
+        Case T_RECT, T_IMAGE, T_QRCODE
           a = r.GetPointOrZero(61651) : b = r.GetPointOrZero(61652)
-        Case 32
+        Case T_CIRCLE
           Dim c = r.GetPointOrZero(60555)
           ' The radius is the X of 60556. Abs makes a negative radius give the same box. Example:
           ' centre (10,10) with radius 3 gives 7..13.
           Dim rr = Math.Abs(r.GetPointOrZero(60556).X)
           a = New PointD(c.X - rr, c.Y - rr) : b = New PointD(c.X + rr, c.Y + rr)
-        Case 30, 53, 83
+        Case T_TEXT, T_PROPTEXT, T_TEXTBOX
           ' Point objects give a zero-size rectangle.
           a = r.GetPointOrZero(60501) : b = a
-        Case 34
+        Case T_POLYLINE
           Dim v = EplanProject.PolylineVertices(r)
           ' A polyline without vertices has no bounds.
           If v.Count = 0 Then Return Nothing
