@@ -449,7 +449,7 @@ Partial Public Class EplanProject
 
     Public Shared Function DeviceTag(f As EdbPropertySet) As String
         ' The typed Nothing selects the Sheet overload.
-        Return DeviceTag(f, CType(Nothing, Sheet))
+        Return DeviceTag(f, Nothing)
     End Function
 
 End Class
