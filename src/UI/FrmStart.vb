@@ -196,7 +196,10 @@ Public Partial Class FrmStart
     AddHandler _miRemove.Click, Sub() RemoveRow(_menuRow)
     AddHandler _miCopy.Click, Sub()
                                 If _menuRow IsNot Nothing AndAlso Not String.IsNullOrEmpty(_menuRow.Project.FullPath) Then
-                                  Clipboard.SetText(_menuRow.Project.FullPath)
+                                  Try
+                                    Clipboard.SetText(_menuRow.Project.FullPath)
+                                  Catch ex As Runtime.InteropServices.ExternalException
+                                  End Try
                                 End If
                               End Sub
     AddHandler _miFolder.Click, Sub() OpenFolder(_menuRow)
