@@ -56,21 +56,18 @@ Namespace Render
                     left = 0 : bottom = 0 : right = hw : top = hh
                 End If
             End If
-            Dim allowPortrait As Boolean = False
             ' Landscape and portrait A4 and A3, then landscape A2 and A1, in millimetres; the
             ' first match wins.
             Dim pages As SizeF() = {New SizeF(297, 210), New SizeF(210, 297), New SizeF(420, 297), New SizeF(297, 420), New SizeF(594, 420), New SizeF(841, 594)}
             For Each wh In pages
-                If Not allowPortrait Then
-                    If Not asImage OrElse (Not (sr > wh.Width + 0.01) AndAlso Not (st > wh.Height + 0.01)) Then
-                        ' Only right and top are tested, so a frame must start near the origin to
-                        ' snap. The 1.5 tolerance lets a stroke-widened extent such as 297.25 by
-                        ' 210.25 match A4 landscape, and it is far smaller than the gap between
-                        ' any two listed sizes.
-                        If Math.Abs(right - wh.Width) < 1.5 AndAlso Math.Abs(top - wh.Height) < 1.5 Then
-                            If standardToo Then Return New RectangleF(0, 0, wh.Width, wh.Height)
-                            Return Nothing
-                        End If
+                If Not asImage OrElse (Not (sr > wh.Width + 0.01) AndAlso Not (st > wh.Height + 0.01)) Then
+                    ' Only right and top are tested, so a frame must start near the origin to
+                    ' snap. The 1.5 tolerance lets a stroke-widened extent such as 297.25 by
+                    ' 210.25 match A4 landscape, and it is far smaller than the gap between
+                    ' any two listed sizes.
+                    If Math.Abs(right - wh.Width) < 1.5 AndAlso Math.Abs(top - wh.Height) < 1.5 Then
+                        If standardToo Then Return New RectangleF(0, 0, wh.Width, wh.Height)
+                        Return Nothing
                     End If
                 End If
             Next
